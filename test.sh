@@ -1,0 +1,32 @@
+#!/usr/bin/env bash
+# Builds every project and runs all tests under Mono; the last line is "N passed, N failed".
+set -u
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+RUNNER="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+TESTS=(tests/UpgradeCheck.Tests)
+
+for t in "${TESTS[@]}"; do
+    dotnet build "$t" -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
+done
+
+passed=0; failed=0; skipped=0
+for t in "${TESTS[@]}"; do
+    name=$(basename "$t")
+    out=$(cd "$t/bin/Debug/net48" && timeout 1200 mono "$RUNNER" "$name.dll" -noappdomain 2>&1)
+    echo "$out"
+    line=$(echo "$out" | grep -E "Total: [0-9]+" | tail -1)
+    if [ -z "$line" ]; then failed=$((failed + 1)); continue; fi
+    total=$(echo "$line" | sed -E 's/.*Total: ([0-9]+).*/\1/')
+    errs=$(echo "$line" | sed -E 's/.*Errors: ([0-9]+).*/\1/')
+    fail=$(echo "$line" | sed -E 's/.*Failed: ([0-9]+).*/\1/')
+    skip=$(echo "$line" | sed -E 's/.*Skipped: ([0-9]+).*/\1/')
+    passed=$((passed + total - fail - skip))
+    failed=$((failed + fail + errs))
+    skipped=$((skipped + skip))
+done
+
+summary="$passed passed, $failed failed"
+[ "$skipped" -gt 0 ] && summary="$summary, $skipped skipped"
+echo "$summary"
+[ "$failed" -eq 0 ]
