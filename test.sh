@@ -3,8 +3,8 @@
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-RUNNER="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
-TESTS=(tests/UpgradeCheck.Tests)
+RUNNER_DIR="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472"
+TESTS=(tests/UpgradeCheck.Tests tests/Zalnevel.Tests)
 
 for t in "${TESTS[@]}"; do
     dotnet build "$t" -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
@@ -13,7 +13,9 @@ done
 passed=0; failed=0; skipped=0
 for t in "${TESTS[@]}"; do
     name=$(basename "$t")
-    out=$(cd "$t/bin/Debug/net48" && timeout 1200 mono "$RUNNER" "$name.dll" -noappdomain 2>&1)
+    # The runner sits beside the tests, so the program folder the library reads is the test folder.
+    cp "$RUNNER_DIR"/* "$t/bin/Debug/net48/"
+    out=$(cd "$t/bin/Debug/net48" && timeout 1200 mono xunit.console.exe "$name.dll" -noappdomain 2>&1)
     echo "$out"
     line=$(echo "$out" | grep -E "Total: [0-9]+" | tail -1)
     if [ -z "$line" ]; then failed=$((failed + 1)); continue; fi

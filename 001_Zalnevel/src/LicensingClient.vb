@@ -253,7 +253,7 @@ Public NotInheritable Class LicensingClient
     End Property
 
     Public Function GetPurchasedTokenCount(licenseProgramType As MessageTypes.ProgramType, tokenType As ModuleTokenType) As UInt16 Implements ILicensingClient.GetPurchasedTokenCount
-        If licenseProgramType = MessageTypes.ProgramType.Unknown OrElse Not _licensedModules.ContainsKey(tokenType) Then
+        If licenseProgramType = MessageTypes.ProgramType.None OrElse Not _licensedModules.ContainsKey(tokenType) Then
             Return 0
         End If
         Try
@@ -278,7 +278,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForFamilyData
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForFamilyData
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForFamilyData
             End If
         End Get
     End Property
@@ -288,7 +288,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForFamilyAccounting
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForFamilyAccounting
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForFamilyAccounting
             End If
         End Get
     End Property
@@ -298,7 +298,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForAgencyAccounting
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForAgencyAccounting
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForAgencyAccounting
             End If
         End Get
     End Property
@@ -308,7 +308,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForMealTracker
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForMealTracker
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForMealTracker
             End If
         End Get
     End Property
@@ -318,7 +318,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForAttendanceTracker
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForAttendanceTracker
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForAttendanceTracker
             End If
         End Get
     End Property
@@ -328,7 +328,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForEmployeeData
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForEmployeeData
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForEmployeeData
             End If
         End Get
     End Property
@@ -338,7 +338,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForPayroll
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForPayroll
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForPayroll
             End If
         End Get
     End Property
@@ -348,7 +348,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForExpensesAndLedger
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForExpensesAndLedger
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForExpensesAndLedger
             End If
         End Get
     End Property
@@ -358,7 +358,7 @@ Public NotInheritable Class LicensingClient
             If SchoolID < 1 Then
                 Return OrganizationLicensedForActivityManager
             Else
-                Return LicenseType <> MessageTypes.ProgramType.Unknown AndAlso _schoolToken.LicensedForActivityManager
+                Return LicenseType <> MessageTypes.ProgramType.None AndAlso _schoolToken.LicensedForActivityManager
             End If
         End Get
     End Property
@@ -758,13 +758,13 @@ Public NotInheritable Class LicensingClient
                     .MachineName = Environment.MachineName
                 }
 
-            Dim response = SendMessage(New GatekeeperMessage(MessageType.Login, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
+            Dim response = SendMessage(New GatekeeperMessage(MessageType.LoginStepOne, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
 
             ' Step Two: If the server reports a success at login it will provide the new Salting Token to salt the hashed _
             ' login information. The Enhanced Password must be re-calculated, then Hashed, then sent to the Server, _
             ' this is the Enhanced Second Hash.
 
-            If response.Type = MessageType.Denied Then
+            If response.Type = MessageType.LoginFailed Then
                 _logger.WriteToLog($"Legacy Logon Duration: {_logger.ElapsedTime}")
                 Throw New UnauthorizedAccessException(response.Content)
             Else
@@ -789,9 +789,9 @@ Public NotInheritable Class LicensingClient
                 If Not String.IsNullOrEmpty(Environment.UserDomainName) Then requestObject.LoggedOnUsername = Environment.UserDomainName & "\"
                 requestObject.LoggedOnUsername &= Environment.UserName
 
-                Dim response1 = SendMessage(New GatekeeperMessage(MessageType.LoginAsUser, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
+                Dim response1 = SendMessage(New GatekeeperMessage(MessageType.LoginStepTwo, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
 
-                If response1.Type = MessageType.Denied Then
+                If response1.Type = MessageType.LoginFailed Then
                     _logger.WriteToLog($"Legacy Logon Duration: {_logger.ElapsedTime}")
                     Throw New UnauthorizedAccessException(response1.Content)
                 End If
@@ -841,9 +841,9 @@ Public NotInheritable Class LicensingClient
                 .MachineName = Environment.MachineName
             }
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.ReLoginPassword, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.ReLoginStepOne, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
 
-        If response.Type = MessageType.Denied Then
+        If response.Type = MessageType.LoginFailed Then
             Return GetReLoginResponse(False, response.Content)
         Else
 
@@ -868,10 +868,10 @@ Public NotInheritable Class LicensingClient
             requestObject.MachineName = Environment.MachineName
             requestObject.MachineDateTime = DateTime.Now
 
-            Dim response1 = SendMessage(New GatekeeperMessage(MessageType.ReLoginPasswordAsUser, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
+            Dim response1 = SendMessage(New GatekeeperMessage(MessageType.ReLoginStepTwo, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
 
 
-            If response1.Type = MessageType.Denied Then
+            If response1.Type = MessageType.LoginFailed Then
                 Return GetReLoginResponse(False, response1.Content)
             Else
 
@@ -935,7 +935,7 @@ Public NotInheritable Class LicensingClient
 
             ProcessDeviceLoginResponse(response)
 
-            If response.Type = MessageType.Denied Then
+            If response.Type = MessageType.LoginFailed Then
                 Throw New UnauthorizedAccessException(response.Content)
             End If
 
@@ -975,13 +975,13 @@ Public NotInheritable Class LicensingClient
     End Function
 
     Public Sub RegisterZalnevel(password As String) Implements ILicensingClient.RegisterZalnevel
-        If String.IsNullOrEmpty("password") Then
+        If String.IsNullOrEmpty(password) Then
             Throw New ArgumentNullException(NameOf(password))
         End If
 
         Dim response = SendMessage(New GatekeeperMessage(MessageType.Register, password, LocalEndPointAddress), True)
         ProcessRegistrationUpdate(response)
-        If response.Type = MessageType.RequestFailed Then
+        If response.Type = MessageType.[Error] Then
             Throw New InvalidOperationException(response.Content)
         End If
     End Sub
@@ -1010,7 +1010,7 @@ Public NotInheritable Class LicensingClient
             hashData.HashBytes
         }
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.SetPasswordAndSendSQCAnswer, LicensingHelper.SerializeMessageContent(requestBody), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.ResetPassword, LicensingHelper.SerializeMessageContent(requestBody), LocalEndPointAddress), True)
 
         ProcessResetPassword(response)
 
@@ -1048,7 +1048,7 @@ Public NotInheritable Class LicensingClient
             securityQuestionAnswer2
         }
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.SetPasswordAndSendSQCAnswer, LicensingHelper.SerializeMessageContent(requestBody), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.ResetPassword, LicensingHelper.SerializeMessageContent(requestBody), LocalEndPointAddress), True)
 
         ProcessResetPassword(response)
 
@@ -1102,7 +1102,7 @@ Public NotInheritable Class LicensingClient
             securityQuestionId2,
             securityQuestionAnswer2
         }
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.ChangeProfile, LicensingHelper.SerializeMessageContent(requestBody), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.UpdateSecurityQuestions, LicensingHelper.SerializeMessageContent(requestBody), LocalEndPointAddress), True)
 
         ProcessResetPassword(response)
 
@@ -1117,7 +1117,7 @@ Public NotInheritable Class LicensingClient
 
     Public Function GetIKN() As String Implements ILicensingClient.GetIKN
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.GetIKN, String.Empty, LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.ServerIKN, String.Empty, LocalEndPointAddress), True)
 
         Return ProcessServerIKNResponse(response)
     End Function
@@ -1148,7 +1148,7 @@ Public NotInheritable Class LicensingClient
             Throw New ArgumentOutOfRangeException(NameOf(description))
         End If
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.GetOptionsDefaultValueByDescription, LicensingHelper.SerializeMessageContent(description), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.OptionsDefaultValue, LicensingHelper.SerializeMessageContent(description), LocalEndPointAddress), True)
 
         Return ProcessOptionsDefaultValueResponse(response)
     End Function
@@ -1158,7 +1158,7 @@ Public NotInheritable Class LicensingClient
             Throw New ArgumentOutOfRangeException(NameOf(zalnevelUserId))
         End If
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.GetLastLoggedInSchoolName, LicensingHelper.SerializeMessageContent(zalnevelUserId), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.LastLoggedInSchoolName, LicensingHelper.SerializeMessageContent(zalnevelUserId), LocalEndPointAddress), True)
 
         Return ProcessLastLoggedInSchoolNameResponse(response)
     End Function
@@ -1197,7 +1197,7 @@ Public NotInheritable Class LicensingClient
         If String.IsNullOrEmpty(userName) Then
             Throw New ArgumentOutOfRangeException(NameOf(userName))
         End If
-        Dim reply = SendMessage(New GatekeeperMessage(MessageType.GetZalnevelUserIdByUserName, LicensingHelper.SerializeMessageContent(userName), LocalEndPointAddress), True)
+        Dim reply = SendMessage(New GatekeeperMessage(MessageType.ZalnevelUserId, LicensingHelper.SerializeMessageContent(userName), LocalEndPointAddress), True)
         Return ProcessZalnevelUserId(reply)
     End Function
 
@@ -1205,7 +1205,7 @@ Public NotInheritable Class LicensingClient
         If String.IsNullOrEmpty(userName) Then
             Throw New ArgumentOutOfRangeException(NameOf(userName))
         End If
-        Dim reply = SendMessage(New GatekeeperMessage(MessageType.GetResetDestinations, LicensingHelper.SerializeMessageContent(userName), LocalEndPointAddress), True)
+        Dim reply = SendMessage(New GatekeeperMessage(MessageType.ResetDestinations, LicensingHelper.SerializeMessageContent(userName), LocalEndPointAddress), True)
         Return ProcessResetDestinations(reply)
     End Function
 
@@ -1213,7 +1213,7 @@ Public NotInheritable Class LicensingClient
         If String.IsNullOrEmpty(userName) Then
             Throw New ArgumentOutOfRangeException(NameOf(userName))
         End If
-        Dim reply = SendMessage(New GatekeeperMessage(MessageType.CheckForResetCode, LicensingHelper.SerializeMessageContent(userName), LocalEndPointAddress), True)
+        Dim reply = SendMessage(New GatekeeperMessage(MessageType.HasResetCode, LicensingHelper.SerializeMessageContent(userName), LocalEndPointAddress), True)
         Return ProcessHasResetCode(reply)
     End Function
 
@@ -1327,7 +1327,7 @@ Public NotInheritable Class LicensingClient
     Public Function GetBackupFileList() As ArrayList Implements ILicensingClient.GetBackupFileList
         _backupFileList = Nothing
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.RequestBackupList, String.Empty), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.BackupList, String.Empty), True)
 
         ProcessBackupList(response)
 
@@ -1337,7 +1337,7 @@ Public NotInheritable Class LicensingClient
     Public Function GetListOfClientFiles() As List(Of MessageTypes.FileList) Implements ILicensingClient.GetListOfClientFiles
         _serverFileList = Nothing
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.RequestFileList, String.Empty), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.FileList, String.Empty), True)
         ProcessFileListResponse(response)
 
         Dim fileLists As New List(Of MessageTypes.FileList)
@@ -1365,7 +1365,7 @@ Public NotInheritable Class LicensingClient
         ThreadPool.QueueUserWorkItem(AddressOf ClientFileChecksumsThreadProc)
 
         ' retrieve the list from the server, this will queue the messages that are needed
-        Dim message = SendMessage(New GatekeeperMessage(MessageType.RequestFileList, String.Empty), True)
+        Dim message = SendMessage(New GatekeeperMessage(MessageType.FileList, String.Empty), True)
         ProcessFileListResponse(message)
 
         If _serverFileList Is Nothing Then
@@ -1432,7 +1432,7 @@ Public NotInheritable Class LicensingClient
             Throw New ArgumentNullException(NameOf(filename))
         End If
 
-        Dim reply = SendMessage(New GatekeeperMessage(MessageType.RequestFile, filename), True)
+        Dim reply = SendMessage(New GatekeeperMessage(MessageType.FileTransfer, filename), True)
 
         ProcessFileResponse(reply)
     End Sub
@@ -1449,7 +1449,7 @@ Public NotInheritable Class LicensingClient
         _downloadedDatabaseBackupFile = String.Empty
         FileTransfer.TargetDirectory = targetFilePath
 
-        Dim reply = SendMessage(New GatekeeperMessage(MessageType.DownloadBackup, filename), True)
+        Dim reply = SendMessage(New GatekeeperMessage(MessageType.DatabaseBackupTransferDownload, filename), True)
 
         ProcessDownloadedDatabaseBackup(reply)
 
@@ -1465,9 +1465,9 @@ Public NotInheritable Class LicensingClient
             Throw New FileNotFoundException("Database backup file not found", filename)
         End If
 
-        Dim reply = SendMessage(New GatekeeperMessage(MessageType.UploadBackup, filename), True)
+        Dim reply = SendMessage(New GatekeeperMessage(MessageType.DatabaseBackupTransferUpload, filename), True)
 
-        If reply.Type = MessageType.RequestFailed Then
+        If reply.Type = MessageType.[Error] Then
             Throw New ApplicationException(reply.Content)
         End If
     End Sub
@@ -1485,9 +1485,9 @@ Public NotInheritable Class LicensingClient
             ' fire events for the progress bar
             RaiseFileTransferProgressEvents = True
 
-            Dim reply = SendMessage(New GatekeeperMessage(MessageType.UploadClientUpdate, filename), True)
+            Dim reply = SendMessage(New GatekeeperMessage(MessageType.ClientUpdateFileUpload, filename), True)
 
-            If reply.Type = MessageType.RequestFailed Then
+            If reply.Type = MessageType.[Error] Then
                 Throw New ApplicationException(reply.Content)
             End If
         Finally
@@ -1498,9 +1498,9 @@ Public NotInheritable Class LicensingClient
 
     ' warning - this can take a long time...
     Public Sub NotifyServerUpdateUploadComplete() Implements ILicensingClient.NotifyServerUpdateUploadComplete
-        Dim reply = SendMessage(New GatekeeperMessage(MessageType.NotifyServerUploadComplete, String.Empty), True)
+        Dim reply = SendMessage(New GatekeeperMessage(MessageType.ClientUpdateComplete, String.Empty), True)
 
-        If reply.Type = MessageType.RequestFailed Then
+        If reply.Type = MessageType.[Error] Then
             Throw New ApplicationException(reply.Content)
         End If
     End Sub
@@ -1515,7 +1515,7 @@ Public NotInheritable Class LicensingClient
     Public Function GetLoggedOnUserList() As ArrayList Implements ILicensingClient.GetLoggedOnUserList
 
         Dim users As ArrayList = Nothing
-        Dim serialContent() As Byte = SendMessage(New GatekeeperMessage(MessageType.RequestUsersLoggedOn, String.Empty), True).RawContent
+        Dim serialContent() As Byte = SendMessage(New GatekeeperMessage(MessageType.LoggedOnUserList, String.Empty), True).RawContent
 
         If serialContent IsNot Nothing AndAlso serialContent.Length > 0 Then
             Try
@@ -1533,9 +1533,9 @@ Public NotInheritable Class LicensingClient
 
     Public Sub ChangeSchool(schoolIdToChangeTo As Integer) Implements ILicensingClient.ChangeSchool
         If schoolIdToChangeTo > 0 Then
-            Dim message = SendMessage(New GatekeeperMessage(MessageType.ChangeSchool, BitConverter.GetBytes(schoolIdToChangeTo)), True)
+            Dim message = SendMessage(New GatekeeperMessage(MessageType.SchoolChanged, BitConverter.GetBytes(schoolIdToChangeTo)), True)
             ProcessSchoolChange(message)
-            If message.Type <> MessageType.RequestFailed Then
+            If message.Type <> MessageType.[Error] Then
                 _schoolId = schoolIdToChangeTo
             End If
 
@@ -1548,9 +1548,9 @@ Public NotInheritable Class LicensingClient
     Public Function GetRegistrationCodeNumber() As String Implements ILicensingClient.GetRegistrationCodeNumber
         Dim retCode = String.Empty
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.GetRegisterCodeNumber, String.Empty), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.CodeNumber, String.Empty), True)
 
-        If response.Type = MessageType.GetRegisterCodeNumber Then
+        If response.Type = MessageType.CodeNumber Then
             retCode = response.Content
             If String.IsNullOrEmpty(retCode) Then retCode = String.Empty
         End If
@@ -1560,7 +1560,7 @@ Public NotInheritable Class LicensingClient
 
     Public Function GetSecurityQuestionListAndAnsweredQuestions(username As String) As MessageTypes.SecurityQuestionList Implements ILicensingClient.GetSecurityQuestionListAndAnsweredQuestions
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.GetSecurityQuestions, username), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.SecurityQuestionsList, username), True)
 
         Return LicensingHelper.DeserializeMessageContent(Of MessageTypes.SecurityQuestionList)(response.RawContent)
     End Function
@@ -1570,7 +1570,7 @@ Public NotInheritable Class LicensingClient
 
         _schoolTokenList = Nothing
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.RequestSchoolList, String.Empty), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.SchoolLicenseList, String.Empty), True)
 
         ProcessSchoolLicenseList(response)
 
@@ -1583,7 +1583,7 @@ Public NotInheritable Class LicensingClient
         _backupFileList = Nothing
 
         ' send the backup message
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.RequestBackup, String.Empty), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.DatabaseBackup, String.Empty), True)
 
         ProcessBackupList(response)
 
@@ -1593,7 +1593,7 @@ Public NotInheritable Class LicensingClient
 
     Public Sub RestoreDatabase(backupFileToRestore As String) Implements ILicensingClient.RestoreDatabase
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.RequestRestore, backupFileToRestore), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.DatabaseRestore, backupFileToRestore), True)
 
         ' No return value on success, just set the exception if we have errors
         If Not String.IsNullOrEmpty(response.Content) Then
@@ -1612,7 +1612,7 @@ Public NotInheritable Class LicensingClient
     Public Function RunRepair() As String Implements ILicensingClient.RunRepair
         _repairResponse = String.Empty
 
-        Dim message = SendMessage(New GatekeeperMessage(MessageType.RunRepair, String.Empty), True)
+        Dim message = SendMessage(New GatekeeperMessage(MessageType.Repair, String.Empty), True)
 
         ProcessRepairResponse(message)
 
@@ -1659,7 +1659,7 @@ Public NotInheritable Class LicensingClient
     End Function
 
     Public Sub UpdateTokenUsage(modifiedTokens As ArrayList) Implements ILicensingClient.UpdateTokenUsage
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.RequestTokenUpdate, LicensingHelper.SerializeMessageContent(modifiedTokens), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.TokenUsageUpdate, LicensingHelper.SerializeMessageContent(modifiedTokens), LocalEndPointAddress), True)
 
         ' The updated license is copied into the Gatekeeper.
         ProcessLicenseUpdate(response)
@@ -1671,7 +1671,7 @@ Public NotInheritable Class LicensingClient
             tokenKey
         }
 
-        Dim response = SendMessage(New GatekeeperMessage(MessageType.RequestLicenseUpdate, LicensingHelper.SerializeMessageContent(updateKeys), LocalEndPointAddress), True)
+        Dim response = SendMessage(New GatekeeperMessage(MessageType.LicenseUpdate, LicensingHelper.SerializeMessageContent(updateKeys), LocalEndPointAddress), True)
 
         ' The updated license is copied into the Gatekeeper.
         ProcessLicenseUpdate(response)
@@ -1701,7 +1701,7 @@ Public NotInheritable Class LicensingClient
             .MessageFromKicker = message
         }
 
-        SendMessage(New GatekeeperMessage(MessageType.KickUser, LicensingHelper.SerializeMessageContent(kickRequestPayload)))
+        SendMessage(New GatekeeperMessage(MessageType.Kick, LicensingHelper.SerializeMessageContent(kickRequestPayload)))
     End Sub
 
     Public Sub MessageUser(endPoint As String, message As String) Implements ILicensingClient.MessageUser
@@ -1744,7 +1744,7 @@ Public NotInheritable Class LicensingClient
             Throw New ArgumentNullException("response")
         End If
 
-        If response.Type <> MessageType.RequestFile Then
+        If response.Type <> MessageType.FileTransfer Then
             Return
         End If
 
@@ -1756,8 +1756,8 @@ Public NotInheritable Class LicensingClient
 
             ' the zip will be saved in a good place, so unzip it
             Dim extractDirectory = Path.GetDirectoryName(response.Content)
-            Using zipFile = ZipFile.Read(response.Content)
-                For Each entry As ZipEntry In zipFile
+            Using zipArchive = ZipFile.Read(response.Content)
+                For Each entry As ZipEntry In zipArchive
                     If IsPathInsideDirectory(extractDirectory, entry.FileName) Then
                         entry.Extract(extractDirectory, ExtractExistingFileAction.OverwriteSilently)
                     End If
@@ -2125,10 +2125,10 @@ Public NotInheritable Class LicensingClient
             Case MessageType.Logout
                 ProcessLogout(response)
                 response = Nothing
-            Case MessageType.KickUser
+            Case MessageType.Kick
                 ProcessKickMessage(response)
                 response = Nothing
-            Case MessageType.RequestFailed
+            Case MessageType.[Error]
                 Throw New ApplicationException(response.Content)
             Case MessageType.InformationMessage
                 RaiseEvent InformationMessage(response.Content)
@@ -2141,7 +2141,7 @@ Public NotInheritable Class LicensingClient
         Select Case response.Type
             Case MessageType.Logout
                 ProcessLogout(response)
-            Case MessageType.KickUser
+            Case MessageType.Kick
                 ProcessKickMessage(response)
 
             Case MessageType.InformationMessage

@@ -239,63 +239,63 @@ Public Class LicensingClientApi : Implements ILicensingClient
             ' cleared change) falls back to the organization-wide flag. Otherwise the school token
             ' must be loaded. The same rule holds for every LicensedFor property below.
             If SchoolID < 1 Then Return OrganizationLicensedForActivityManager
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForActivityManager
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForActivityManager
         End Get
     End Property
 
     Public ReadOnly Property LicensedForAgencyAccounting As Boolean Implements ILicensingClient.LicensedForAgencyAccounting
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForAgencyAccounting
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForAgencyAccounting
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForAgencyAccounting
         End Get
     End Property
 
     Public ReadOnly Property LicensedForAttendanceTracker As Boolean Implements ILicensingClient.LicensedForAttendanceTracker
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForAttendanceTracker
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForAttendanceTracker
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForAttendanceTracker
         End Get
     End Property
 
     Public ReadOnly Property LicensedForEmployeeData As Boolean Implements ILicensingClient.LicensedForEmployeeData
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForEmployeeData
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForEmployeeData
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForEmployeeData
         End Get
     End Property
 
     Public ReadOnly Property LicensedForExpensesAndLedger As Boolean Implements ILicensingClient.LicensedForExpensesAndLedger
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForExpensesAndLedger
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForExpensesAndLedger
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForExpensesAndLedger
         End Get
     End Property
 
     Public ReadOnly Property LicensedForFamilyAccounting As Boolean Implements ILicensingClient.LicensedForFamilyAccounting
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForFamilyAccounting
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForFamilyAccounting
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForFamilyAccounting
         End Get
     End Property
 
     Public ReadOnly Property LicensedForFamilyData As Boolean Implements ILicensingClient.LicensedForFamilyData
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForFamilyData
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForFamilyData
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForFamilyData
         End Get
     End Property
 
     Public ReadOnly Property LicensedForMealTracker As Boolean Implements ILicensingClient.LicensedForMealTracker
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForMealTracker
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForMealTracker
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForMealTracker
         End Get
     End Property
 
     Public ReadOnly Property LicensedForPayroll As Boolean Implements ILicensingClient.LicensedForPayroll
         Get
             If SchoolID < 1 Then Return OrganizationLicensedForPayroll
-            Return LicenseType <> ProgramType.NoLicense AndAlso _schoolToken.LicensedForPayroll
+            Return LicenseType <> ProgramType.None AndAlso _schoolToken.LicensedForPayroll
         End Get
     End Property
 
@@ -1291,11 +1291,11 @@ Public Class LicensingClientApi : Implements ILicensingClient
 
         ' Program type FullSelect reads FullTokens and every other licensed type reads MiniTokens.
         ' NoLicense, an unknown module or any read failure gives 0.
-        If licenseProgramType = ProgramType.NoLicense OrElse Not _licensedModules.ContainsKey(tokenType) Then _
+        If licenseProgramType = ProgramType.None OrElse Not _licensedModules.ContainsKey(tokenType) Then _
             Return 0
 
         Try
-            If licenseProgramType = ProgramType.FullSelect Then
+            If licenseProgramType = ProgramType.Full Then
                 Return _licensedModules(tokenType).FullTokens
             Else
                 Return _licensedModules(tokenType).MiniTokens

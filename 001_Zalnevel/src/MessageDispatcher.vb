@@ -258,21 +258,21 @@ Friend NotInheritable Class MessageDispatcher
 
             'setting "waitTime" on a message-type base
             Select Case message.Type
-                Case MessageType.GetInstallationProfile
+                Case MessageType.ClientUpdateComplete
                     waitTime = 60 * 10 '10 minutes
-                Case MessageType.ProcessInstallationProfile
+                Case MessageType.ClientUpdateFileUpload
                     waitTime = 60 * 5 '5 minutes
-                Case MessageType.GetClientSetup, MessageType.SendSelectShellFile
+                Case MessageType.DatabaseBackup, MessageType.DatabaseRestore
                     waitTime = -1 'wait indefinitely
-                Case MessageType.TurnOnOnlineRegistration, MessageType.TurnOffOnlineRegistration
+                Case MessageType.DatabaseBackupTransferDownload, MessageType.DatabaseBackupTransferUpload
                     waitTime = 60 * 10 '10 minutes
-                Case MessageType.ValidateCustomer
+                Case MessageType.FileTransfer
                     waitTime = 60 * 5 '5 minutes
-                Case MessageType.SendMDHandshake
+                Case MessageType.Repair
                     waitTime = 60 * 10 '10 minutes
-                Case MessageType.ProcessSendOnlineRegData
+                Case MessageType.LoginAsDevice
                     ' keep the default wait time
-                Case MessageType.CheckForLicenseFile
+                Case MessageType.ResetPassword
                     ' keep the default wait time
             End Select
 
@@ -298,24 +298,24 @@ Friend NotInheritable Class MessageDispatcher
                         ' Initialize list of possible responses for the current message
                         possibleResponses.Add(message.Type)
                         possibleResponses.Add(MessageType.Error)
-                        possibleResponses.Add(MessageType.PartialResponse)
-                        possibleResponses.Add(MessageType.ClientRequest)
+                        possibleResponses.Add(MessageType.Logout)
+                        possibleResponses.Add(MessageType.Kick)
 
-                        If (message.Type = MessageType.GetSelectRegistrationServer) OrElse
-                                (message.Type = MessageType.ProcessProvisionList) OrElse
-                                (message.Type = MessageType.ProcessSendOnlineRegData) OrElse
-                                (message.Type = MessageType.SendOnlineRegistration) OrElse
-                                (message.Type = MessageType.ProcessCustomerGroup) Then
+                        If (message.Type = MessageType.LoginStepOne) OrElse
+                                (message.Type = MessageType.LoginStepTwo) OrElse
+                                (message.Type = MessageType.LoginAsDevice) OrElse
+                                (message.Type = MessageType.ReLoginStepOne) OrElse
+                                (message.Type = MessageType.ReLoginStepTwo) Then
                             ' These messages may also be answered by the customer validation done response
-                            possibleResponses.Add(MessageType.ValidateCustomerDone)
+                            possibleResponses.Add(MessageType.LoginFailed)
                         End If
 
-                        If (message.Type = MessageType.RequestEndpoint) Then
-                            possibleResponses.Add(MessageType.SendEndpoint)
+                        If (message.Type = MessageType.Ping) Then
+                            possibleResponses.Add(MessageType.PingReply)
                         End If
 
-                        If (message.Type = MessageType.SendDownload) Then
-                            possibleResponses.Add(MessageType.DownloadDone)
+                        If (message.Type = MessageType.TokenUsageUpdate) Then
+                            possibleResponses.Add(MessageType.TokenUsageSummary)
                         End If
 
                         ' Extract the correct response (if any) for the particular message
@@ -420,10 +420,10 @@ Friend NotInheritable Class MessageDispatcher
 
                 ' Process the received message
                 Select Case message.Type
-                    Case MessageType.RequestEndpoint
+                    Case MessageType.Ping
                         'response to Gatekeeper request
-                        SendMessage(New GatekeeperMessage(MessageType.SendEndpoint, String.Empty))
-                    Case MessageType.PartialResponse, MessageType.ClientRequest, MessageType.CustomerGroupAvailable
+                        SendMessage(New GatekeeperMessage(MessageType.PingReply, String.Empty))
+                    Case MessageType.Logout, MessageType.Kick, MessageType.InformationMessage
                         ' Invoke the event callback with the message parameter
                         InvokeEventResponse(message)
                     Case Else

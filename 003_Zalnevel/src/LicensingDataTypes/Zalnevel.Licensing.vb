@@ -291,6 +291,7 @@ Public Enum MessageType As Byte
     ReLoginStepOne = &H2D
     ReLoginStepTwo = &H2E
     InitializeBackupManager = &H2F
+    TokenUsageSummary = &H30
 
 End Enum
 

@@ -48,16 +48,15 @@ Namespace Security
 		End Sub
 
 		''' <summary>
-		''' Only the two named system roles map to a name, and every other value gives False. The
-		''' ZalnevelBuiltInRole value is reinterpreted by number as a ZalnevelSystemRole.
+		''' Only the two built-in roles map to a name, and every other value gives False.
 		''' </summary>
 		Private Function IsInRole(ByVal roleId As Integer) As Boolean
 			Dim name As String = Nothing
-			Select Case CType(roleId, ZalnevelSystemRole)
-				Case ZalnevelSystemRole.SystemSupervisor
+			Select Case CType(roleId, ZalnevelBuiltInRole)
+				Case ZalnevelBuiltInRole.SystemAdministrator
 					name = "System Supervisor"
 
-				Case ZalnevelSystemRole.BackdoorOnly
+				Case ZalnevelBuiltInRole.Backdoor
 					name = "System Backdoor"
 
 				Case Else
