@@ -27,12 +27,26 @@ Public NotInheritable Class Isolated
         Directory.SetCurrentDirectory(folder)
         Dim domain = AppDomain.CreateDomain("isolated-" & Path.GetFileName(folder), Nothing, AppDomain.CurrentDomain.SetupInformation)
         Try
-            domain.DoCallBack(body)
+            domain.DoCallBack(AddressOf New Runner With {.Body = body}.Invoke)
         Finally
             AppDomain.Unload(domain)
             Directory.SetCurrentDirectory(previous)
         End Try
     End Sub
+
+    ' Test failures are not serializable, so they cross back as their text.
+    <Serializable>
+    Private NotInheritable Class Runner
+        Public Body As CrossAppDomainDelegate
+
+        Public Sub Invoke()
+            Try
+                Body()
+            Catch ex As Exception
+                Throw New Exception(ex.ToString())
+            End Try
+        End Sub
+    End Class
 
     ''' <summary>Runs a body with the working folder set to folder, in this domain.</summary>
     Public Shared Sub InFolder(folder As String, body As Action)
