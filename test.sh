@@ -3,6 +3,8 @@
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+# The online update site's host name points at the stand-in on this machine.
+grep -q "www.vendor-online.example" /etc/hosts || echo "127.0.0.1 www.vendor-online.example" >> /etc/hosts
 RUNNER_DIR="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472"
 TESTS=(tests/UpgradeCheck.Tests tests/Zalnevel.Tests)
 

@@ -59,7 +59,13 @@ Friend Class InternetSessionHelper
             End Try
         End If
 
-        InternetHelper.CheckResponseHeaders(res.Headers)
+        ' A refused response is closed before the error is thrown, so its connection is freed.
+        Try
+            InternetHelper.CheckResponseHeaders(res.Headers)
+        Catch
+            res.Close()
+            Throw
+        End Try
 
         Return res
     End Function

@@ -83,7 +83,7 @@ Public NotInheritable Class OnlineUpdate
             checkSaltParams.Add("VER", newVersion)
 
             Dim internetSession As New InternetSessionHelper()
-            internetSession.MakeWebRequest(requestBaseUrl, checkSaltParams, 30000)
+            internetSession.MakeWebRequest(requestBaseUrl, checkSaltParams, 30000).Close()
         Catch
         End Try
     End Sub
