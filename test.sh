@@ -8,6 +8,15 @@ grep -q "www.vendor-online.example" /etc/hosts || echo "127.0.0.1 www.vendor-onl
 RUNNER_DIR="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472"
 TESTS=(tests/UpgradeCheck.Tests tests/Zalnevel.Tests)
 
+# The dialog tests need a display: a virtual one unless there is one already.
+if [ -z "${DISPLAY:-}" ]; then
+    Xvfb :97 -screen 0 1024x768x24 >/dev/null 2>&1 &
+    xvfb=$!
+    trap 'kill $xvfb 2>/dev/null' EXIT
+    export DISPLAY=:97
+    sleep 1
+fi
+
 for t in "${TESTS[@]}"; do
     dotnet build "$t" -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 done

@@ -186,7 +186,7 @@ Public NotInheritable Class UpgradeCheck
         Application.DoEvents()
         Try
             Dim result As FileDownloadHelper.FileDownloadResult = helper.Download(url, FRAMEWORK_UPDATE_FILE)
-            If result = FileDownloadHelper.FileDownloadResult.FileAlreadyExists OrElse result = FileDownloadHelper.FileDownloadResult.Downloaded Then
+            If result = FileDownloadHelper.FileDownloadResult.FileAlreadyExists OrElse result = FileDownloadHelper.FileDownloadResult.Success Then
                 _canRun = True
             End If
         Catch ex As Exception
@@ -198,7 +198,7 @@ Public NotInheritable Class UpgradeCheck
         Dim defaultUpdateUrl As String = "http://cdn.example/v10Deployment/10-3-Upgrade"
 
         Try
-            Dim config As Configuration.Configuration
+            Dim config As System.Configuration.Configuration
             Dim zalnevelConfigPath As String = System.IO.Path.Combine(System.IO.Directory.GetCurrentDirectory(), "Zalnevel.exe")
             If (System.IO.File.Exists(zalnevelConfigPath)) Then
                 ' get the configuration file app.config for Zalnevel.exe
