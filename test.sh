@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds every project and runs all tests under Mono; the last line is "N passed, N failed".
+# Builds every project of the solution and runs all tests under Mono; the last line is "N passed, N failed".
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
@@ -17,9 +17,7 @@ if [ -z "${DISPLAY:-}" ]; then
     sleep 1
 fi
 
-for t in "${TESTS[@]}"; do
-    dotnet build "$t" -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
-done
+dotnet build Zalnevel.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 
 passed=0; failed=0; skipped=0
 for t in "${TESTS[@]}"; do
