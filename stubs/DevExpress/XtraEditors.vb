@@ -100,9 +100,10 @@ Namespace Global.DevExpress.XtraEditors
             End Set
         End Property
 
+        ''' <summary>Empty while the image is shown alone; the caption is kept for the mnemonic.</summary>
         Public Overrides Property Text As String
             Get
-                Return _text
+                Return MyBase.Text
             End Get
             Set(value As String)
                 _text = If(value, String.Empty)
@@ -173,27 +174,32 @@ Namespace Global.DevExpress.XtraEditors
 
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             Dim parts = If(_allowHtmlString, Regex.Split(Text, "(</?b>)", RegexOptions.IgnoreCase), {Text})
-            Dim bold As New Font(Font, FontStyle.Bold)
-            Dim flags = TextFormatFlags.NoPadding Or TextFormatFlags.WordBreak
-            Dim total = 0
-            For Each part In parts
-                If Not part.StartsWith("<") Then total += TextRenderer.MeasureText(part, Font, Size.Empty, flags).Width
-            Next
-            Dim x = If(Appearance.TextOptions.HAlignment = HorzAlignment.Center, Math.Max(0, (Width - total) \ 2), 0)
-            Dim isBold = False
-            For Each part In parts
-                If part.Equals("<b>", StringComparison.OrdinalIgnoreCase) Then
-                    isBold = True
-                ElseIf part.Equals("</b>", StringComparison.OrdinalIgnoreCase) Then
-                    isBold = False
-                ElseIf part.Length > 0 Then
-                    Dim partFont = If(isBold, bold, Font)
-                    Dim bounds As New Rectangle(x, 0, Math.Max(1, Width - x), Height)
-                    TextRenderer.DrawText(e.Graphics, part, partFont, bounds, ForeColor, flags)
-                    x += TextRenderer.MeasureText(part, partFont, Size.Empty, flags).Width
+            Using bold As New Font(Font, FontStyle.Bold), format = CType(StringFormat.GenericTypographic.Clone(), StringFormat), brush As New SolidBrush(ForeColor)
+                format.FormatFlags = format.FormatFlags Or StringFormatFlags.MeasureTrailingSpaces
+                Dim segments As New List(Of Tuple(Of String, Font))
+                Dim isBold = False
+                For Each part In parts
+                    If part.Equals("<b>", StringComparison.OrdinalIgnoreCase) Then
+                        isBold = True
+                    ElseIf part.Equals("</b>", StringComparison.OrdinalIgnoreCase) Then
+                        isBold = False
+                    ElseIf part.Length > 0 Then
+                        segments.Add(Tuple.Create(part, If(isBold, bold, Font)))
+                    End If
+                Next
+                If segments.Count = 1 Then
+                    ' One run wraps within the label.
+                    e.Graphics.DrawString(segments(0).Item1, segments(0).Item2, brush, ClientRectangle,
+                                          New StringFormat With {.Alignment = If(Appearance.TextOptions.HAlignment = HorzAlignment.Center, StringAlignment.Center, StringAlignment.Near)})
+                    Return
                 End If
-            Next
-            bold.Dispose()
+                Dim total = segments.Sum(Function(s) e.Graphics.MeasureString(s.Item1, s.Item2, PointF.Empty, format).Width)
+                Dim x = If(Appearance.TextOptions.HAlignment = HorzAlignment.Center, Math.Max(0, (Width - total) / 2), 0)
+                For Each segment In segments
+                    e.Graphics.DrawString(segment.Item1, segment.Item2, brush, x, 0, format)
+                    x += e.Graphics.MeasureString(segment.Item1, segment.Item2, PointF.Empty, format).Width
+                Next
+            End Using
         End Sub
     End Class
 

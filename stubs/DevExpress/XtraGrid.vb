@@ -67,6 +67,8 @@ Namespace Global.DevExpress.XtraGrid
                 tableColumn.HeaderText = column.Caption
                 tableColumn.MinimumWidth = Math.Max(2, column.MinWidth)
                 tableColumn.Width = Math.Max(tableColumn.MinimumWidth, column.Width)
+                ' As in the view's default, columns without a maximum width share the free space.
+                If column.MaxWidth = 0 Then tableColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                 tableColumn.HeaderCell.Style.Font = column.AppearanceHeader.Font
                 If column.AppearanceCell.TextOptions.HAlignment = HorzAlignment.Center Then tableColumn.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
                 If column.AppearanceHeader.TextOptions.HAlignment = HorzAlignment.Center Then tableColumn.HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleCenter
@@ -311,14 +313,13 @@ Namespace Global.DevExpress.XtraGrid.Views.Grid
             GridControl?.Refill()
         End Sub
 
-        ''' <summary>Fits each column to its content, within the column's minimum and maximum widths.</summary>
+        ''' <summary>Fits each column that has a maximum width to its content, within its minimum and maximum.</summary>
         Public Sub BestFitColumns()
             If GridControl Is Nothing Then Return
             GridControl.Refill()
-            For Each column In VisibleColumns
+            For Each column In VisibleColumns.Where(Function(c) c.MaxWidth > 0)
                 Dim tableColumn = GridControl.Table.Columns(column.Name)
-                Dim width = tableColumn.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True)
-                If column.MaxWidth > 0 Then width = Math.Min(width, column.MaxWidth)
+                Dim width = Math.Min(tableColumn.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True), column.MaxWidth)
                 tableColumn.Width = Math.Max(width, tableColumn.MinimumWidth)
             Next
         End Sub
