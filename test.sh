@@ -10,10 +10,12 @@ TESTS=(tests/UpgradeCheck.Tests tests/Zalnevel.Tests)
 
 # The dialog tests need a display: a virtual one unless there is one already.
 if [ -z "${DISPLAY:-}" ]; then
-    Xvfb :97 -screen 0 1024x768x24 >/dev/null 2>&1 &
+    display=97
+    while [ -e "/tmp/.X$display-lock" ]; do display=$((display + 1)); done
+    Xvfb ":$display" -screen 0 1024x768x24 >/dev/null 2>&1 &
     xvfb=$!
     trap 'kill $xvfb 2>/dev/null' EXIT
-    export DISPLAY=:97
+    export DISPLAY=":$display"
     sleep 1
 fi
 
