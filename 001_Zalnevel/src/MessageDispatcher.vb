@@ -306,7 +306,7 @@ Friend NotInheritable Class MessageDispatcher
                                 (message.Type = MessageType.LoginAsDevice) OrElse
                                 (message.Type = MessageType.ReLoginStepOne) OrElse
                                 (message.Type = MessageType.ReLoginStepTwo) Then
-                            ' These messages may also be answered by the customer validation done response
+                            ' These messages may also be answered by the login failed response
                             possibleResponses.Add(MessageType.LoginFailed)
                         End If
 
