@@ -196,7 +196,7 @@ Public NotInheritable Class LicensingClient
                     Dim startIndex As Integer = _serverBanner.IndexOf("v10.", StringComparison.Ordinal) + 1
                     Dim endIndex As Integer = _serverBanner.IndexOf(" - ", startIndex, StringComparison.Ordinal)
 
-                    Return New Version(_serverBanner.Substring(startIndex, endIndex - startIndex))
+                    Return New Version(_serverBanner.Substring(startIndex, endIndex - startIndex).TrimEnd(")"c))
                 End If
 
             Catch ex As Exception

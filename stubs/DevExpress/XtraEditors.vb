@@ -1,3 +1,6 @@
+' Stand-in for the DevExpress forms, editors and repository items that the upgrade-check dialog uses,
+' built on plain System.Windows.Forms with only the members the dialog calls.
+
 Imports System.Diagnostics
 Imports System.Text.RegularExpressions
 Imports DevExpress.Utils

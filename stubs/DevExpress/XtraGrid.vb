@@ -1,3 +1,6 @@
+' Stand-in for the DevExpress grid control and its grid view that the upgrade-check dialog uses,
+' built on plain System.Windows.Forms with only the members the dialog calls.
+
 Imports DevExpress.Data
 Imports DevExpress.Utils
 Imports DevExpress.XtraEditors.Repository

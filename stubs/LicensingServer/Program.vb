@@ -16,7 +16,7 @@ Imports Zalnevel.MessageTypes
 
 Module Program
 
-    Private Const Banner As String = "Zalnevel licensing server stand-in (refuses every licence)"
+    Private Const Banner As String = "Zalnevel licensing server stand-in(v10.3.0) - Version 10.3.0, refuses every licence"
     Private ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
 
     Function Main(args As String()) As Integer

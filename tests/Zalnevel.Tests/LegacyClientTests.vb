@@ -32,6 +32,7 @@ Public Class LegacyClientTests
             Assert.IsType(Of LicensingClient)(client)
             Assert.True(client.IsConnected)
             Assert.Contains("stand-in", client.ServerBanner)
+            Assert.Equal(New Version(10, 3, 0), client.ServerVersion)
             Assert.True(client.LicensingProblems)
             Assert.False(client.IsRegistered)
             Assert.True(client.RegistrationForced)
@@ -102,8 +103,7 @@ Public Class LegacyClientTests
             Refused(Sub() client.GetSecurityQuestionListAndAnsweredQuestions("alice"))
             Refused(Sub() client.GetServerTime())
             Refused(Sub() client.GetZalnevelUserId("alice"))
-            ' The stand-in reports no server version, so the client does not ask.
-            Assert.False(client.UnlockUser(7))
+            Refused(Sub() client.UnlockUser(7))
             ' Not logged on: nothing is sent.
             Assert.False(client.UpdateSecurityQuestionsAndAnswers("secret", 1, "blue", 2, "paris"))
             Assert.Equal("Not authenticated", Assert.Throws(Of InvalidOperationException)(Function() client.ChangePassword("old", "new")).Message)
