@@ -1,3 +1,6 @@
+' Part of the stand-in for the Zalnevel licensing server (see Program.vb): its licensing web API,
+' which refuses every request, and a sign-in stand-in for the token endpoint.
+
 Imports System.Net
 Imports System.Text
 Imports System.Threading
