@@ -26,7 +26,8 @@ for t in "${TESTS[@]}"; do
     name=$(basename "$t")
     # The runner sits beside the tests, so the program folder the library reads is the test folder.
     cp "$RUNNER_DIR"/* "$t/bin/Debug/net48/"
-    out=$(cd "$t/bin/Debug/net48" && timeout 1200 mono xunit.console.exe "$name.dll" -noappdomain 2>&1)
+    # A stand-in left running by a runner that died would hold this output open, so it is stopped too.
+    out=$(cd "$t/bin/Debug/net48" && timeout 1200 mono xunit.console.exe "$name.dll" -noappdomain 2>&1; pkill -f "stubs/[A-Za-z]*/bin/Debug/net48/" || true)
     echo "$out"
     line=$(echo "$out" | grep -E "Total: [0-9]+" | tail -1)
     if [ -z "$line" ]; then failed=$((failed + 1)); continue; fi

@@ -64,7 +64,7 @@ Public Class LicensingServersSearcher
         Finally
             ' Kill the broadcast listener once the wait limit is reached
             Try
-                If (listeningThread IsNot Nothing) Then
+                If (listeningThread IsNot Nothing) AndAlso Not (listeningThread.Join(1000)) Then
                     listeningThread.Abort()
                 End If
             Catch
@@ -116,6 +116,9 @@ Public Class LicensingServersSearcher
                 SyncLock (FoundServerList)
                     FoundServerList.Add(foundServerInfo)
                 End SyncLock
+            Catch ex As ObjectDisposedException
+                ' The search is over and its client closed: the thread ends instead of spinning until it is aborted
+                Return
             Catch
             End Try
         Loop
