@@ -73,9 +73,9 @@ Friend Class InternetSessionHelper
     Public Overridable Function GetFormDataBytes(ByVal formData As NameValueCollection) As Byte()
         Dim postData As String = String.Empty
         For Each key As String In formData.AllKeys
-            postData += key & "=" & formData(key) & "&"
+            postData += WebUtility.UrlEncode(key) & "=" & WebUtility.UrlEncode(formData(key)) & "&"
         Next
-        Return Encoding.UTF8.GetBytes(postData.Substring(0, postData.Length - 1))
+        Return Encoding.UTF8.GetBytes(postData.TrimEnd("&"c))
     End Function
 
 End Class

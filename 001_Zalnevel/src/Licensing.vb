@@ -155,9 +155,9 @@ Public NotInheritable Class Licensing
         End If
 
         Dim apiDal As Dal = Nothing
-        If Licensing.IsUsingLicensingAPI Then
+        If Licensing.IsUsingLicensingAPI AndAlso serviceResponse IsNot Nothing AndAlso serviceResponse.HTTPStatus = 200 Then
             ' The OAuth values come from a reply whose URL, client id and secret were checked
-            ' as non-empty above.
+            ' as non-empty above. An "api" override without such a reply gets no Dal.
             Dim oauth As New Cognito(serviceResponse.Response.OauthUrl, serviceResponse.Response.OauthClientId, serviceResponse.Response.OauthSecret, "zalnevel-select-licensing-server-api/api_access")
             ' This authenticated Dal shares the content signature of the configuration call
             ' and is the one returned to CreateClient.

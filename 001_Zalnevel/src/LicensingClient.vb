@@ -684,8 +684,14 @@ Public NotInheritable Class LicensingClient
         _dispatcher = New MessageDispatcher(_dalClient, AddressOf ProcessResponseEventCallback)
 
         ' Send the connect command, indicating that a pairing of servers information is required as well.
-        Dim connectResponseMessage = SendMessage(New GatekeeperMessage(MessageType.Connect, "2"), True)
-        ProcessConnectResponse(connectResponseMessage)
+        ' A failed connect closes the connection and its dispatcher before the error goes on.
+        Try
+            Dim connectResponseMessage = SendMessage(New GatekeeperMessage(MessageType.Connect, "2"), True)
+            ProcessConnectResponse(connectResponseMessage)
+        Catch
+            Disconnect()
+            Throw
+        End Try
 
         If Not String.IsNullOrEmpty(_serverBanner) Then
             LogDatabaseIdChanges()
@@ -879,7 +885,8 @@ Public NotInheritable Class LicensingClient
 
                 If responseContent IsNot Nothing AndAlso responseContent.Length > 0 Then
                     Dim logonResponse = LicensingHelper.DeserializeMessageContent(Of MessageTypes.LogonResponse)(responseContent)
-                    If _currentUser.Identity.Name = logonResponse.UserPrincipal.Identity.Name Then
+                    ' A reconnect clears the current user, and then no name matches
+                    If _currentUser IsNot Nothing AndAlso _currentUser.Identity.Name = logonResponse.UserPrincipal.Identity.Name Then
                         Return GetReLoginResponse(True, "")
                     Else
                         Return GetReLoginResponse(False, "Login failed; username and/or password is incorrect.")
@@ -2133,6 +2140,9 @@ Public NotInheritable Class LicensingClient
             Case MessageType.InformationMessage
                 RaiseEvent InformationMessage(response.Content)
         End Select
+
+        ' A logout or kick has ended the connection, so the callers get no response to read
+        If response Is Nothing Then Throw New InvalidOperationException("Not connected")
 
         Return response
     End Function

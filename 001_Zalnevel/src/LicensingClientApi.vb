@@ -548,6 +548,9 @@ Public Class LicensingClientApi : Implements ILicensingClient
             Throw New ApplicationException("Licensing API: not configured and connected")
         End If
 
+        ' A user logon ends any device logon of this client.
+        _loggedOnAsDevice = False
+
         Dim request = New zalnevel.select.aws.licensing.dto.Request.LoginRequest() With {
             .IKN = _ikn,
             .TimeStamp = _lsDal.GetTimeStamp(),
@@ -703,8 +706,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
 
     ''' <summary>
     ''' A device logs out as user id -1. For a user whose logon is no longer valid, UserId keeps its
-    ''' default value. Local state is cleared whatever the service returns, but _loggedOnAsDevice is
-    ''' not reset.
+    ''' default value. Local state, _loggedOnAsDevice included, is cleared whatever the service returns.
     ''' </summary>
     Public Sub Logout() Implements ILicensingClient.Logout
         Dim request = New zalnevel.select.aws.licensing.dto.Request.LogoutRequest() With {
@@ -727,6 +729,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
 
         _currentUsername = String.Empty
         _currentUser = Nothing
+        _loggedOnAsDevice = False
     End Sub
 
     ''' <summary>
@@ -1794,7 +1797,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
 
     ''' <summary>
     ''' Returns False for device logons and when no one is logged on. Question ids of 0 pass the
-    ''' range checks. The password hash sent comes from ZalneVelUser for the current username.
+    ''' range checks. The password hash sent is the given password hashed with the current user's stored salt.
     ''' </summary>
     Public Function UpdateSecurityQuestionsAndAnswers(
         password As String,
@@ -1814,8 +1817,8 @@ Public Class LicensingClientApi : Implements ILicensingClient
         ' Don't allow users to update their security questions if not logged in or logged in as device        
         If _loggedOnAsDevice OrElse Not IsLoggedOn Then Return False
 
-        ' Get the stored username hash value for current credential 
-        Dim userInfo = ZalneVelUser.GetCredentialFromUserName(_currentUsername)
+        ' Get the stored salt for the current user, to hash the given password with
+        Dim userInfo As New ZalnevelUserInfo(_currentUsername, ConnectionString)
 
         Dim request = New zalnevel.select.aws.licensing.dto.Request.UpdateSecurityQuestionsRequest() With {
             .IKN = _ikn,
@@ -1826,7 +1829,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
             .QuestionId2 = securityQuestionId2,
             .Answer2 = securityQuestionAnswer2,
             .UserName = _currentUsername,
-            .PasswordHash = userInfo.Credential
+            .PasswordHash = Convert.ToBase64String(HashPasswordWithExistingSalt(userInfo.CurrentPasswordSalt, password).HashBytes)
         }
         Dim serviceResponse =
             Me.ServiceRequest(Of zalnevel.select.aws.licensing.dto.Response.UpdateSecurityQuestionsResponse)(

@@ -37,7 +37,7 @@ Public Class LogWriter
         Try
             logStreamWriter = New StreamWriter(New FileStream(LogFileFullPath, FileMode.Append, FileAccess.Write, FileShare.Read))
 
-            Dim timestamp As String = DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss")
+            Dim timestamp As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
 
             SyncLock logStreamWriter
                 logStreamWriter.WriteLine(String.Format("({0}) {1}", timestamp, message))
@@ -71,7 +71,8 @@ Public Class LogWriter
     End Sub
 
     Public Function GetElapsedMilliseconds() As Double
-        If (Me._stopWatch Is Nothing) OrElse Not (Me._stopWatch.IsRunning) Then
+        ' A stopped watch still holds the time it measured
+        If (Me._stopWatch Is Nothing) Then
             Return 0.0
         End If
 

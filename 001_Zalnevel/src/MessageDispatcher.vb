@@ -133,12 +133,15 @@ Friend NotInheritable Class MessageDispatcher
 
     ' Method to close the dispatcher and desposes all resources
     Friend Sub Disconnect()
-        If (Me._disconnecting) Then
-            Return
-        End If 'disconnection already in progress in another thread, so exits
+        ' The flag is checked and set under the send lock, so only one thread runs the teardown
+        SyncLock (Me._sendLock)
+            If (Me._disconnecting) Then
+                Return
+            End If 'disconnection already in progress in another thread, so exits
 
-        ' Set the disconnecting flag
-        Me._disconnecting = True
+            ' Set the disconnecting flag
+            Me._disconnecting = True
+        End SyncLock
         Try
             ' Notify the worker threads to close
             SyncLock (Me._sendLock)
@@ -247,6 +250,13 @@ Friend NotInheritable Class MessageDispatcher
     ' If true is passed in the waitForResponse parameter then the function waits for a response from the server.
     Friend Function SendMessage(ByVal message As GatekeeperMessage, ByVal waitForResponse As Boolean) As GatekeeperMessage
 
+        ' A response of this type still queued came after its request timed out: it does not answer this one
+        If (waitForResponse) Then
+            SyncLock Me._messageResponses
+                Me._messageResponses.RemoveAll(Function(response) response IsNot Nothing AndAlso response.Type = message.Type)
+            End SyncLock
+        End If
+
         ' Enqueue the message
         EnqueueMessage(New MessageToSend(message, waitForResponse))
 
@@ -277,60 +287,64 @@ Friend NotInheritable Class MessageDispatcher
             End Select
 
 
-            'waiting for response
-            Do While Me._messageResponses.Count = 0
-                WaitForSendMessageResponse(waitTime, message.Type)
-            Loop
-
-            ' Try and match the correct response to the message, if the correct response isn't found keep searching for an appropriate response
-            'we need to correctly map the response the the message sent, so we use the Queue for this.
-            Do Until messageResponse IsNot Nothing
-                SyncLock Me._messageResponses
-                    For Each response As GatekeeperMessage In Me._messageResponses
-                        If response Is Nothing Then
-                            Exit Do
-                        End If
-
-                        'Note: Apparently there is an incode response to the requests sent from client to server
-                        'This list lets the client know which messages are recieved by which response.
-                        Dim possibleResponses As New List(Of MessageType)()
-
-                        ' Initialize list of possible responses for the current message
-                        possibleResponses.Add(message.Type)
-                        possibleResponses.Add(MessageType.Error)
-                        possibleResponses.Add(MessageType.Logout)
-                        possibleResponses.Add(MessageType.Kick)
-
-                        If (message.Type = MessageType.LoginStepOne) OrElse
-                                (message.Type = MessageType.LoginStepTwo) OrElse
-                                (message.Type = MessageType.LoginAsDevice) OrElse
-                                (message.Type = MessageType.ReLoginStepOne) OrElse
-                                (message.Type = MessageType.ReLoginStepTwo) Then
-                            ' These messages may also be answered by the login failed response
-                            possibleResponses.Add(MessageType.LoginFailed)
-                        End If
-
-                        If (message.Type = MessageType.Ping) Then
-                            possibleResponses.Add(MessageType.PingReply)
-                        End If
-
-                        If (message.Type = MessageType.TokenUsageUpdate) Then
-                            possibleResponses.Add(MessageType.TokenUsageSummary)
-                        End If
-
-                        ' Extract the correct response (if any) for the particular message
-                        If (possibleResponses.Contains(response.Type)) Then
-                            'got the correct response!
-                            ' THIS IS THE CORRECT RESPONSE TO THE MESSAGE
-                            messageResponse = response
-                            Exit For
-                        End If
-                    Next
-                End SyncLock
-                If messageResponse Is Nothing Then
+            ' The receive lock is held from each check of the responses until the wait releases it,
+            ' so a response that arrives in between cannot pulse before this thread waits.
+            SyncLock (Me._receiveLock)
+                'waiting for response
+                Do While Me._messageResponses.Count = 0
                     WaitForSendMessageResponse(waitTime, message.Type)
-                End If
-            Loop
+                Loop
+
+                ' Try and match the correct response to the message, if the correct response isn't found keep searching for an appropriate response
+                'we need to correctly map the response the the message sent, so we use the Queue for this.
+                Do Until messageResponse IsNot Nothing
+                    SyncLock Me._messageResponses
+                        For Each response As GatekeeperMessage In Me._messageResponses
+                            If response Is Nothing Then
+                                Exit Do
+                            End If
+
+                            'Note: Apparently there is an incode response to the requests sent from client to server
+                            'This list lets the client know which messages are recieved by which response.
+                            Dim possibleResponses As New List(Of MessageType)()
+
+                            ' Initialize list of possible responses for the current message
+                            possibleResponses.Add(message.Type)
+                            possibleResponses.Add(MessageType.Error)
+                            possibleResponses.Add(MessageType.Logout)
+                            possibleResponses.Add(MessageType.Kick)
+
+                            If (message.Type = MessageType.LoginStepOne) OrElse
+                                    (message.Type = MessageType.LoginStepTwo) OrElse
+                                    (message.Type = MessageType.LoginAsDevice) OrElse
+                                    (message.Type = MessageType.ReLoginStepOne) OrElse
+                                    (message.Type = MessageType.ReLoginStepTwo) Then
+                                ' These messages may also be answered by the login failed response
+                                possibleResponses.Add(MessageType.LoginFailed)
+                            End If
+
+                            If (message.Type = MessageType.Ping) Then
+                                possibleResponses.Add(MessageType.PingReply)
+                            End If
+
+                            If (message.Type = MessageType.TokenUsageUpdate) Then
+                                possibleResponses.Add(MessageType.TokenUsageSummary)
+                            End If
+
+                            ' Extract the correct response (if any) for the particular message
+                            If (possibleResponses.Contains(response.Type)) Then
+                                'got the correct response!
+                                ' THIS IS THE CORRECT RESPONSE TO THE MESSAGE
+                                messageResponse = response
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
+                    If messageResponse Is Nothing Then
+                        WaitForSendMessageResponse(waitTime, message.Type)
+                    End If
+                Loop
+            End SyncLock
         End If
 
         ' The caller is responsible for disposing the response object
@@ -395,8 +409,8 @@ Friend NotInheritable Class MessageDispatcher
             ' Connection has been terminated
             'an exception on this operation means that the Gatekeeper is gone.
             If (Me._continueSending) AndAlso (Me._tcpClient IsNot Nothing) AndAlso (Me._tcpClient.Connected) Then
-                'if the client is not stopping then this exception is unexpected
-                Throw
+                'if the client is not stopping then this exception is unexpected: the waiting callers get the sentinel
+                EnqueueResponse(Nothing)
             End If
         End Try
     End Sub
@@ -415,6 +429,7 @@ Friend NotInheritable Class MessageDispatcher
                 If (message Is Nothing) Then
                     ' Connection has been terminated
                     EnqueueResponse(Nothing)
+                    Disconnect()
                     Exit While 'thread is stopping
                 End If
 
@@ -455,12 +470,10 @@ Friend NotInheritable Class MessageDispatcher
     End Sub
 
     Private Sub EnqueueResponse(ByVal response As GatekeeperMessage)
-        ' Enqueue the response messageResponses
-        If (response IsNot Nothing) Then
-            SyncLock Me._messageResponses
-                Me._messageResponses.Add(response)
-            End SyncLock
-        End If
+        ' Enqueue the response messageResponses; Nothing is the sentinel of a terminated connection
+        SyncLock Me._messageResponses
+            Me._messageResponses.Add(response)
+        End SyncLock
 
         ' Pulse (awake) the receiving thread
         SyncLock (Me._receiveLock)

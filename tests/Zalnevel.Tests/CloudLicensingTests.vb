@@ -40,6 +40,9 @@ Public Class CloudLicensingTests
         Dim start = LogLength()
         Isolated.Run(CloudHost(LicensingServerFixture.ApiUrl), AddressOf FallsBackToLegacy)
         Assert.Contains("[InitializeLicensingConfiguration] v1/licensingConfiguration, {""message"":""Refused", LogSince(start))
+        ' The "api" override has no legacy fallback: without a configuration there is no Dal for the API client.
+        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Isolated.Run(CloudHost(LicensingServerFixture.ApiUrl, "LicensingClientOverride", "api"), AddressOf CreateClientOnly))
+        Assert.Contains("ArgumentException: lsDal", ex.Message)
     End Sub
 
     Private Shared Sub FallsBackToLegacy()

@@ -46,6 +46,28 @@ Public Class LegacyClientTests
     End Sub
 
     <Fact>
+    Public Sub ServerClosingTheConnectionEndsTheWait()
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim server = Task.Run(Sub()
+                                  Using peer = listener.AcceptTcpClient()
+                                      peer.GetStream().Read(New Byte(31) {}, 0, 32)
+                                  End Using
+                              End Sub)
+        Try
+            Dim host = Isolated.HostFolder("PCLSAddress", "127.0.0.1", "PCLSPort", CStr(DirectCast(listener.LocalEndpoint, IPEndPoint).Port), "IsPortNumberCustomLocal", "true")
+            Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Isolated.Run(host, AddressOf CreateClientOnly))
+            Assert.Contains("InvalidOperationException: Not connected", ex.Message)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    Private Shared Sub CreateClientOnly()
+        Licensing.CreateClient()
+    End Sub
+
+    <Fact>
     Public Sub LegacyOverrideAndExplicitServer()
         Isolated.Run(Isolated.HostFolder("PCLSPort", "4000", "LicensingClientOverride", "legacy"), AddressOf ExplicitServer)
     End Sub

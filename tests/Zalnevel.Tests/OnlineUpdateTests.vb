@@ -94,6 +94,9 @@ Public Class OnlineUpdateTests
     Public Sub UpdateFinishedNoticeIsPosted()
         OnlineUpdate.MarkUpdateFinished(41, 5, "10.2.4")
         Assert.Contains("Update finished: HID=41 BID=5 VER=10.2.4", _site.OutputText())
+        ' Form values are encoded, so a version with build metadata arrives whole.
+        OnlineUpdate.MarkUpdateFinished(42, 5, "10.2.5+7")
+        Assert.Contains("Update finished: HID=42 BID=5 VER=10.2.5+7", _site.OutputText())
     End Sub
 
 End Class
