@@ -14,6 +14,10 @@ Public Class FileDownloadHelper
     ''' </summary>
     Private ReadOnly _syncObj As Object = New Object()
     ''' <summary>
+    ''' The result that the completion handler reports for the current download.
+    ''' </summary>
+    Private _result As FileDownloadResult
+    ''' <summary>
     ''' Gets or sets a value indicating whether the file on disk should be overwritten.
     ''' </summary>
     Public Property Overwrite As Boolean
@@ -57,6 +61,7 @@ Public Class FileDownloadHelper
 
         ' How-to: Download a File with WebClient
         Dim testUri As New Uri(url)
+        _result = FileDownloadResult.Success
         Using client As New WebClient()
             ' Progress events are raised again with this helper as the sender.
             AddHandler client.DownloadProgressChanged, AddressOf UpdateDownloadProgress
@@ -72,11 +77,15 @@ Public Class FileDownloadHelper
             End SyncLock
         End Using
 
-        Return FileDownloadResult.Success
+        Return _result
     End Function
 
     Private Sub DownloadCompleted(sender As Object, e As AsyncCompletedEventArgs)
         SyncLock _syncObj
+            ' A failed or cancelled download is reported; a timed-out request is a Timeout.
+            If e.Error IsNot Nothing OrElse e.Cancelled Then
+                _result = If(TypeOf e.Error Is WebException AndAlso DirectCast(e.Error, WebException).Status = WebExceptionStatus.Timeout, FileDownloadResult.Timeout, FileDownloadResult.DownloadError)
+            End If
             Monitor.Pulse(_syncObj)
         End SyncLock
     End Sub

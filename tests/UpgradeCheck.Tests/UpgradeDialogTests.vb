@@ -170,6 +170,10 @@ Public Class UpgradeDialogTests
             Thread.Sleep(100)
         Next
         Assert.True(File.Exists(started))
+
+        ' A task that fails in the wait window reaches the caller, whose handler shows it.
+        Dim failure = Assert.Throws(Of InvalidOperationException)(Sub() Forms.WaitForm.ShowDialog("Downloading...", "Download Progress", Sub() Throw New InvalidOperationException("download failed")))
+        Assert.Equal("download failed", failure.Message)
     End Sub
 
     <Fact>
@@ -189,6 +193,8 @@ Public Class UpgradeDialogTests
             Assert.Equal(FileDownloadHelper.FileDownloadResult.Success, helper.Download(server.Url & "/file.exe", target))
             Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(target))
         End Using
+        ' With the server gone the download fails, and says so.
+        Assert.Equal(FileDownloadHelper.FileDownloadResult.DownloadError, New FileDownloadHelper().Download("http://127.0.0.1:5096/updates/file.exe", target & ".new"))
     End Sub
 
 End Class

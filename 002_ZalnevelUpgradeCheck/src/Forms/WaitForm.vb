@@ -8,12 +8,14 @@ Public NotInheritable Class WaitForm
     Private Shared _continue As Boolean = True
     Private Shared _waitForm As WaitProgressForm
     Private Shared _longRunningMethod As System.Windows.Forms.MethodInvoker
+    Private Shared _longRunningMethodError As Exception
     Private Shared WithEvents _waitWorker As New System.ComponentModel.BackgroundWorker
     Private disposedValue As Boolean
 
     Public Shared Sub ShowDialog(ByVal [message] As String, ByVal [caption] As String, ByVal [longRunningMethod] As System.Windows.Forms.MethodInvoker)
         _waitForm = New WaitProgressForm([message], [caption])
         _longRunningMethod = [longRunningMethod]
+        _longRunningMethodError = Nothing
         _waitForm.Show(System.Windows.Forms.Form.ActiveForm)
         ' The worker and form fields are shared, so only one wait window runs at a time;
         ' RunWorkerAsync throws if the worker is still busy.
@@ -24,6 +26,8 @@ Public NotInheritable Class WaitForm
             Thread.Sleep(100)
             System.Windows.Forms.Application.DoEvents()
         End While
+        ' The task's exception reaches the caller once the window has closed.
+        If _longRunningMethodError IsNot Nothing Then Throw _longRunningMethodError
     End Sub
 
     Private Shared Sub _waitWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) _
@@ -31,9 +35,10 @@ Public NotInheritable Class WaitForm
 
         Try
             ' Because the exception is caught here, a failing task still ends the wait and closes
-            ' the window.
+            ' the window; ShowDialog then throws it.
             _longRunningMethod.Invoke()
-        Catch
+        Catch ex As Exception
+            _longRunningMethodError = ex
         End Try
     End Sub
 

@@ -67,7 +67,7 @@ Public Class DotNetVersionsFromRegistry
 
         ' An empty machine name opens the local machine. Which registry view is read follows the
         ' bitness of the process.
-        Using ndpKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, String.Empty).OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\")
+        Using baseKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, String.Empty), ndpKey = baseKey.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\")
             For Each versionKeyName As String In ndpKey.GetSubKeyNames()
                 ' Only subkeys whose names start with "v", such as "v3.5" or "v4", are version
                 ' entries.

@@ -44,20 +44,20 @@ Friend Class RegistryWOW6432
         AllAccess = &HF003F
     End Enum
 
-    ' Method to read the value of a registry key out of HKLM in the
+    ' Method to read the value of a registry key out of the given hive in the
     ' 64 bit view.  Must be passed the key name and the property name.
     ' Works the same as
-    ' Registry.GetValue(@"HKEY_LOCAL_MACHINE\" + inKeyName, inPropertyName, null)
+    ' Registry.GetValue(@"HKEY_LOCAL_MACHINE\" + inKeyName, inPropertyName, null) for the HKLM hive
     ' except it is in the 64 bit view.
     Friend Shared Function GetRegKey64(ByVal inHive As UIntPtr, ByVal inKeyName As String, ByVal inPropertyName As String) As String
         ' Reads through the 64-bit view.
         GetRegKey64 = GetRegKey64(inHive, inKeyName, RegSAM.WOW64_64Key, inPropertyName)
     End Function
 
-    ' Method to read the value of a registry key out of HKLM in the
+    ' Method to read the value of a registry key out of the given hive in the
     ' 32 bit view.  Must be passed the key name and the property name.
     ' Works the same as
-    ' Registry.GetValue(@"HKEY_LOCAL_MACHINE\" + inKeyName, inPropertyName, null)
+    ' Registry.GetValue(@"HKEY_LOCAL_MACHINE\" + inKeyName, inPropertyName, null) for the HKLM hive
     ' except it is in the 32 bit view.
     Friend Shared Function GetRegKey32(ByVal inHive As UIntPtr, ByVal inKeyName As String, ByVal inPropertyName As String) As String
         ' Calls the four-argument GetRegKey64 with WOW64_32Key, so this overload reads the 32-bit
@@ -72,7 +72,7 @@ Friend Class RegistryWOW6432
         Dim hkResult As Integer = 0
         Try
             ' Open the 32 bit area of the registry (on 32-bit Windows, this will just be a normal open
-            Dim result As UInteger = RegOpenKeyEx(HKEY_LOCAL_MACHINE, inKeyName, 0, &H1 Or in32Or64Key, hkResult)
+            Dim result As UInteger = RegOpenKeyEx(inHive, inKeyName, 0, &H1 Or in32Or64Key, hkResult)
             ' Check the result
             If (result <> 0) Then
                 ' Failure to find key

@@ -27,7 +27,7 @@ Public Class SqlNativeClientVersionFromRegistry
 
             ' An empty machine name opens the local machine. Which registry view is read follows
             ' the bitness of the process.
-            Using versionKey As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, String.Empty).OpenSubKey(regKey)
+            Using baseKey As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, String.Empty), versionKey As RegistryKey = baseKey.OpenSubKey(regKey)
                 ' Missing keys and keys with no values are skipped.
                 If versionKey Is Nothing OrElse versionKey.ValueCount = 0 Then Continue For
 
