@@ -19,7 +19,8 @@ Friend NotInheritable Class LicensingHelper
     ''' <paramref name="serializedContent" /> is a null reference or zero length array.
     ''' </exception>
     ''' <exception cref="SerializationException">
-    ''' An error has occurred during deserialization, such as if the stream does not contain a valid formatted root object or a type load error.
+    ''' An error has occurred during deserialization, such as if the stream does not contain a valid formatted root object, a type load error
+    ''' or a type that message content may not hold.
     ''' </exception>
     Friend Shared Function DeserializeMessageContent(Of T)(ByVal serializedContent As Byte()) As T
         ' Validate parameters
@@ -30,7 +31,7 @@ Friend NotInheritable Class LicensingHelper
         ' Deserialize into object
         Try
             Using contentStream As New MemoryStream(serializedContent)
-                Dim formatter As New BinaryFormatter() With {.AssemblyFormat = Formatters.FormatterAssemblyStyle.Simple}
+                Dim formatter As New BinaryFormatter() With {.AssemblyFormat = Formatters.FormatterAssemblyStyle.Simple, .Binder = New MessageContentBinder()}
                 Return DirectCast(formatter.Deserialize(contentStream), T)
             End Using
         Catch ex As Exception

@@ -108,7 +108,7 @@ Public Class LicensingServersSearcher
                 ' Deserialize the buffer response
                 Dim foundServerInfo As BroadcastResponse
                 Using bufferStream As New MemoryStream(receiveBuffer)
-                    Dim formatter As New BinaryFormatter() With {.AssemblyFormat = Formatters.FormatterAssemblyStyle.Simple}
+                    Dim formatter As New BinaryFormatter() With {.AssemblyFormat = Formatters.FormatterAssemblyStyle.Simple, .Binder = New MessageContentBinder()}
                     foundServerInfo = DirectCast(formatter.Deserialize(bufferStream), BroadcastResponse)
                 End Using
 

@@ -48,19 +48,22 @@ Public Class ClientPasswordHash
             Throw New ArgumentNullException("PlainTextPassword", "PlainTextPassword cannot be blank.")
         End If
         If _salt Is Nothing Then
-            Dim m_RNGProvider As New RNGCryptoServiceProvider()
-            _salt = New Byte(HASH_SIZE - 1) {}
-            m_RNGProvider.GetBytes(_salt)
+            Using m_RNGProvider As New RNGCryptoServiceProvider()
+                _salt = New Byte(HASH_SIZE - 1) {}
+                m_RNGProvider.GetBytes(_salt)
+            End Using
         End If
 
-        Dim m_EncryptPassword1 As New Rfc2898DeriveBytes(_plainTextPassword, _salt, ITERATIONS)
-        _encryptedPassword = m_EncryptPassword1.GetBytes(HASH_SIZE)
+        Using m_EncryptPassword1 As New Rfc2898DeriveBytes(_plainTextPassword, _salt, ITERATIONS)
+            _encryptedPassword = m_EncryptPassword1.GetBytes(HASH_SIZE)
+        End Using
     End Sub
 
     Public Function HashPassword(salt As Byte(), plainTextPassword As String) As Byte()
-        Dim m_EncryptPassword1 As New Rfc2898DeriveBytes(plainTextPassword, salt, ITERATIONS)
-        Dim result As Byte() = m_EncryptPassword1.GetBytes(HASH_SIZE)
-        Return result
+        Using m_EncryptPassword1 As New Rfc2898DeriveBytes(plainTextPassword, salt, ITERATIONS)
+            Dim result As Byte() = m_EncryptPassword1.GetBytes(HASH_SIZE)
+            Return result
+        End Using
     End Function
 
     Public Sub ClearBytes()

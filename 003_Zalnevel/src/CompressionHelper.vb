@@ -59,7 +59,7 @@ Friend NotInheritable Class CompressionHelper
         If String.IsNullOrEmpty(targetFilePath) Then Throw New ArgumentNullException("targetFilePath")
         ' The directory is created before the existence check, so a call that then throws can
         ' still leave a new directory behind.
-        If Not Directory.Exists(Path.GetDirectoryName(targetFilePath)) Then Directory.CreateDirectory(Path.GetDirectoryName(targetFilePath))
+        If Not Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(targetFilePath))) Then Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(targetFilePath)))
         If File.Exists(targetFilePath) Then Throw New ArgumentException("Target file already exists", "targetFilePath")
         If inputStream Is Nothing Then Throw New ArgumentNullException("inputStream")
         If Not inputStream.CanRead Then Throw New ArgumentException("Input stream is not able to be read from", "inputStream")

@@ -25,9 +25,9 @@ Public Class FileTransfer
             filePath = ".\Backups\" + Path.GetFileName(filePath) + ".new"
         End If
 
-        ' If path begins with period, get application directory and prepend it
+        ' If path begins with period, get the target directory, or else the application directory, and prepend it
         If filePath.StartsWith(".") Then
-            filePath = My.Application.Info.DirectoryPath & filePath.Remove(0, 1)
+            filePath = If(String.IsNullOrEmpty(TargetDirectory), My.Application.Info.DirectoryPath, TargetDirectory) & filePath.Remove(0, 1)
         End If
 
         If Not String.IsNullOrEmpty(TargetDirectory) Then filePath = Path.Combine(TargetDirectory, filePath)

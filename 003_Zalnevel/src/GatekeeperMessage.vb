@@ -59,6 +59,12 @@ Public Class GatekeeperMessage
         If inputStream Is Nothing OrElse Not inputStream.CanRead Then Return Nothing
         Dim headerBytes As Byte() = New Byte(HeaderLength - 1) {}
         Dim bytesRead As Integer = inputStream.Read(headerBytes, 0, headerBytes.Length)
+        ' A stream may deliver the header in several reads
+        Dim headerBytesRead As Integer = bytesRead
+        Do While headerBytesRead > 0 AndAlso bytesRead < HeaderLength
+            headerBytesRead = inputStream.Read(headerBytes, bytesRead, HeaderLength - bytesRead)
+            bytesRead += headerBytesRead
+        Loop
 
         If bytesRead = 0 OrElse bytesRead < HeaderLength Then Return Nothing
 
@@ -109,11 +115,13 @@ Public Class GatekeeperMessage
         If outputStream Is Nothing Then Throw New ArgumentNullException(NameOf(outputStream))
         If Not outputStream.CanWrite Then Return
 
+        ' The content is encrypted for this write only, so it stays plain for Content and later writes
+        Dim contentToWrite As Byte() = _content
         If _encrypted Then
             If _content.Length = 0 Then
                 _encrypted = False
             Else
-                _content = EncryptionHelper.Encrypt(_content, _endPoint)
+                contentToWrite = EncryptionHelper.Encrypt(_content, _endPoint)
             End If
         End If
 
@@ -132,7 +140,7 @@ Public Class GatekeeperMessage
             Case MessageType.FileTransfer, MessageType.DatabaseBackupTransferDownload, MessageType.DatabaseBackupTransferUpload, MessageType.ClientUpdateFileUpload
                 If IO.File.Exists(Content) Then length = New FileInfo(Content).Length
             Case Else
-                length = _content.Length
+                length = contentToWrite.Length
         End Select
 
         BitConverter.GetBytes(length).CopyTo(headerBytes, 5)
@@ -156,8 +164,8 @@ Public Class GatekeeperMessage
             FileTransfer.Write(outputStream, Content)
         Else
             ' Write content to output stream
-            Using stream = New MemoryStream(_content)
-                StreamHelper.ProcessStreamInChunks(stream, outputStream, _content.Length)
+            Using stream = New MemoryStream(contentToWrite)
+                StreamHelper.ProcessStreamInChunks(stream, outputStream, contentToWrite.Length)
             End Using
             outputStream.WriteByte(EX)
             outputStream.WriteByte(ET)

@@ -12,7 +12,7 @@ Friend NotInheritable Class InternetHelper
 
     Friend Shared Function GetResponseBytes(ByVal response As WebResponse) As Byte()
         Using responseStream As Stream = response.GetResponseStream
-            Using memoryStream As New MemoryStream(CInt(response.ContentLength))
+            Using memoryStream As New MemoryStream(If(response.ContentLength > 0, CInt(response.ContentLength), 0))
                 ' Read and write 32K at a time, to avoid the memory churn of 50MB files later 
                 ' to be downloaded
                 Dim buffer(32768) As Byte

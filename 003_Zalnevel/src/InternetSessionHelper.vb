@@ -57,7 +57,13 @@ Friend Class InternetSessionHelper
             End Try
         End If
 
-        InternetHelper.CheckResponseHeaders(response.Headers)
+        ' A refused response is closed before the error is thrown, so its connection is freed.
+        Try
+            InternetHelper.CheckResponseHeaders(response.Headers)
+        Catch
+            response.Close()
+            Throw
+        End Try
 
         Return response
 
@@ -67,10 +73,10 @@ Friend Class InternetSessionHelper
         ' Build our form data based on the input
         Dim formDataString As String = String.Empty
         For Each key As String In formData.AllKeys
-            formDataString &= key & "=" & formData.Item(key) & "&"
+            formDataString &= WebUtility.UrlEncode(key) & "=" & WebUtility.UrlEncode(formData.Item(key)) & "&"
         Next
         ' Remove the last "&" and convert to bytes
-        Return Text.Encoding.UTF8.GetBytes(formDataString.Substring(0, (formDataString.Length - 1)))
+        Return Text.Encoding.UTF8.GetBytes(formDataString.TrimEnd("&"c))
     End Function
 
 End Class

@@ -94,7 +94,7 @@ Public NotInheritable Class LicensingClient
   Private _repairResponse As String = String.Empty
   Private _clientFilesChecksumEvent As ManualResetEvent
   Private _clientFileChecksums As Dictionary(Of String, UInteger)
-  Private Const UserInterfaceDateTimeFormat As String = "yyyy-MM-dd hh:mm:ss"
+  Private Const UserInterfaceDateTimeFormat As String = "yyyy-MM-dd HH:mm:ss"
   Private _logWriter As StreamWriter = Nothing
   Private Shared ReadOnly FoundServerList As New ArrayList
   Private _featureFlags As Dictionary(Of String, Boolean) 'Dictionary to store featureflags- key is name of the featureflag
@@ -658,8 +658,13 @@ Public NotInheritable Class LicensingClient
     _dalClient.SendTimeout = 5000
     _dalClient.Connect(_dalHostAddress, _dalPort)
     _dispatcher = New MessageDispatcher(_dalClient, AddressOf ProcessResponseEventCallback)
-    Dim response As GatekeeperMessage = SendMessage(New GatekeeperMessage(MessageType.Connect, "2"), True)
-    ProcessConnectResponse(response)
+    Try 'a failed connect closes the connection and its dispatcher before the error goes on
+      Dim response As GatekeeperMessage = SendMessage(New GatekeeperMessage(MessageType.Connect, "2"), True)
+      ProcessConnectResponse(response)
+    Catch
+      Disconnect()
+      Throw
+    End Try
     If Not String.IsNullOrEmpty(_serverBanner) Then
       LogDatabaseIdChanges()
       Return True
@@ -808,7 +813,7 @@ Public NotInheritable Class LicensingClient
     Dim messageContent() As Byte = response.RawContent
     If messageContent IsNot Nothing AndAlso messageContent.Length > 0 Then
       Dim reloginResponse As LogonResponse = DeserializeMessageContent(Of LogonResponse)(messageContent)
-      If _currentUser.Identity.Name = reloginResponse.UserPrincipal.Identity.Name Then
+      If _currentUser IsNot Nothing AndAlso _currentUser.Identity.Name = reloginResponse.UserPrincipal.Identity.Name Then 'a reconnect clears the current user
         Return GetReLoginResponse(True, "")
       Else
         'cannot compare Email address -- it is not mandatory.
@@ -1818,7 +1823,7 @@ Public NotInheritable Class LicensingClient
     Dim server As String = builder.DataSource
     Return String.IsNullOrEmpty(server) OrElse _
       server.StartsWith("lpc") OrElse
-      GetLocalAddressList().Contains(server)
+      GetLocalAddressList().Contains(server.ToLower())
   End Function
 
 #End Region
@@ -2280,7 +2285,7 @@ Public NotInheritable Class LicensingClient
       End Using
     Finally
       Try
-        If searchThread IsNot Nothing Then
+        If searchThread IsNot Nothing AndAlso Not searchThread.Join(1000) Then
           searchThread.Abort()
         End If
       Catch
@@ -2305,12 +2310,15 @@ Public NotInheritable Class LicensingClient
         Using responseStream As New MemoryStream(serverAddressBytes)
           Dim formatter As BinaryFormatter = New BinaryFormatter
           formatter.AssemblyFormat = FormatterAssemblyStyle.Simple
+          formatter.Binder = New MessageContentBinder()
           response = DirectCast(formatter.Deserialize(responseStream), BroadcastResponse)
         End Using
         SyncLock FoundServerList
           FoundServerList.Add(response)
         End SyncLock
 
+      Catch ex As ObjectDisposedException
+        Return 'the search is over and its client closed: the thread ends instead of spinning until it is aborted
       Catch
       End Try
     Loop
@@ -2348,6 +2356,9 @@ Public NotInheritable Class LicensingClient
       Case MessageType.Error
         Throw New ApplicationException(response.Content)
     End Select
+    If response Is Nothing Then 'a logout or kick has ended the connection, so the callers get no response to read
+      Throw New InvalidOperationException("Not connected")
+    End If
 
     Return response
   End Function
@@ -2475,6 +2486,7 @@ Public NotInheritable Class LicensingClient
           Try
             _logWriter.Close()
             _logWriter.Dispose()
+            _logWriter = Nothing 'the next message opens the log again
           Catch
           End Try
         End If

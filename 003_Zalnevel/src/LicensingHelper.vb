@@ -11,6 +11,7 @@ Friend NotInheritable Class LicensingHelper
             Using mstream As New System.IO.MemoryStream(serializedContent)
                 Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                 formatter.AssemblyFormat = Runtime.Serialization.Formatters.FormatterAssemblyStyle.Simple
+                formatter.Binder = New MessageContentBinder()
                 Return DirectCast(formatter.Deserialize(mstream), T)
             End Using
         Catch ex As System.Exception

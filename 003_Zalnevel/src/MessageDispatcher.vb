@@ -48,8 +48,10 @@ Friend NotInheritable Class MessageDispatcher
     End Sub
 
     Friend Sub Disconnect()
-        If _disconnecting Then Return ''// TCP; one quit should signal other to quit
-        _disconnecting = True
+        SyncLock _sendLock ''// the flag is checked and set under a lock, so one thread runs the teardown
+            If _disconnecting Then Return ''// TCP; one quit should signal other to quit
+            _disconnecting = True
+        End SyncLock
         Try
             Try
                 SyncLock _sendLock
@@ -141,6 +143,11 @@ Friend NotInheritable Class MessageDispatcher
     End Sub
 
     Friend Function SendMessage(message As GatekeeperMessage, waitForResponse As Boolean) As GatekeeperMessage
+        If waitForResponse Then ''// a queued response of this type came after its request timed out; it does not answer this one
+            SyncLock _messageResponses
+                _messageResponses.RemoveAll(Function(r) r IsNot Nothing AndAlso r.Type = message.Type)
+            End SyncLock
+        End If
         EnqueueMessage(New MessageToSend(message, waitForResponse))
         Dim response As GatekeeperMessage = Nothing
         If waitForResponse Then
@@ -162,38 +169,40 @@ Friend NotInheritable Class MessageDispatcher
                 Case MessageType.ResetPassword
             End Select
 
-            ''// watch for the first key value otherwise a response could arrive between checking the message responses (e.g. alternate ack messages)
-            While _messageResponses.Count = 0
-                WaitForSendMessageResponse(waitFor, message.Type)
-            End While
+            SyncLock _receiveLock ''// held from each check until the wait releases it, so no pulse comes in between
+                ''// watch for the first key value otherwise a response could arrive between checking the message responses (e.g. alternate ack messages)
+                While _messageResponses.Count = 0
+                    WaitForSendMessageResponse(waitFor, message.Type)
+                End While
 
-            While response Is Nothing
-                SyncLock _messageResponses
-                    For Each futureResponse As GatekeeperMessage In _messageResponses
-                        If futureResponse Is Nothing Then Return Nothing ''// queue is flushing to shut down, don't send back inadvertant result
+                While response Is Nothing
+                    SyncLock _messageResponses
+                        For Each futureResponse As GatekeeperMessage In _messageResponses
+                            If futureResponse Is Nothing Then Return Nothing ''// queue is flushing to shut down, don't send back inadvertant result
 
-                        Dim acceptableResponses As New List(Of MessageType)()
-                        acceptableResponses.Add(message.Type)
-                        acceptableResponses.Add(MessageType.ProgressUpdate)
-                        acceptableResponses.Add(MessageType.UserInputRequired)
-                        acceptableResponses.Add(MessageType.FullEventResponse)
-                        If message.Type = MessageType.LoginStepOne OrElse message.Type = MessageType.LoginStepTwo OrElse message.Type = MessageType.LoginAsDevice OrElse message.Type = MessageType.ReLoginStepOne OrElse message.Type = MessageType.ReLoginStepTwo Then
-                            acceptableResponses.Add(MessageType.SessionId)
-                        End If
-                        If message.Type = MessageType.Ping Then
-                            acceptableResponses.Add(MessageType.Pinged)
-                        End If
-                        If message.Type = MessageType.TokenUsageUpdate Then acceptableResponses.Add(MessageType.TokenUsageSummary)
+                            Dim acceptableResponses As New List(Of MessageType)()
+                            acceptableResponses.Add(message.Type)
+                            acceptableResponses.Add(MessageType.ProgressUpdate)
+                            acceptableResponses.Add(MessageType.UserInputRequired)
+                            acceptableResponses.Add(MessageType.FullEventResponse)
+                            If message.Type = MessageType.LoginStepOne OrElse message.Type = MessageType.LoginStepTwo OrElse message.Type = MessageType.LoginAsDevice OrElse message.Type = MessageType.ReLoginStepOne OrElse message.Type = MessageType.ReLoginStepTwo Then
+                                acceptableResponses.Add(MessageType.SessionId)
+                            End If
+                            If message.Type = MessageType.Ping Then
+                                acceptableResponses.Add(MessageType.Pinged)
+                            End If
+                            If message.Type = MessageType.TokenUsageUpdate Then acceptableResponses.Add(MessageType.TokenUsageSummary)
 
-                        If Not acceptableResponses.Contains(futureResponse.Type) Then Continue For ''// progress response or something
+                            If Not acceptableResponses.Contains(futureResponse.Type) Then Continue For ''// progress response or something
 
-                        ''// found reponse
-                        response = futureResponse
-                        Exit For
-                    Next
-                End SyncLock
-                If (response Is Nothing) Then WaitForSendMessageResponse(waitFor, message.Type)
-            End While
+                            ''// found reponse
+                            response = futureResponse
+                            Exit For
+                        Next
+                    End SyncLock
+                    If (response Is Nothing) Then WaitForSendMessageResponse(waitFor, message.Type)
+                End While
+            End SyncLock
         End If
         If response IsNot Nothing Then
             SyncLock _messageResponses
@@ -245,7 +254,7 @@ Friend NotInheritable Class MessageDispatcher
             Loop
         Catch
             If _continueSending AndAlso _tcpClient IsNot Nothing AndAlso _tcpClient.Connected Then
-                Throw
+                EnqueueResponse(Nothing) ''// the waiting callers get the sentinel
             End If
         End Try
     End Sub
@@ -263,6 +272,7 @@ Friend NotInheritable Class MessageDispatcher
                 ioExceptionCount = 0
                 If msg Is Nothing Then
                     EnqueueResponse(Nothing)
+                    Disconnect()
                     Return
                 End If
                 Select Case msg.Type
@@ -296,11 +306,9 @@ Friend NotInheritable Class MessageDispatcher
     End Sub
 
     Private Sub EnqueueResponse(response As GatekeeperMessage)
-        If (response IsNot Nothing) Then
-            SyncLock _messageResponses
-                _messageResponses.Add(response)
-            End SyncLock
-        End If
+        SyncLock _messageResponses ''// Nothing is the sentinel of a terminated connection
+            _messageResponses.Add(response)
+        End SyncLock
         SyncLock _receiveLock
             Monitor.PulseAll(_receiveLock)
         End SyncLock

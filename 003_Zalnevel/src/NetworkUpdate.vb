@@ -35,7 +35,8 @@ Public NotInheritable Class OnlineUpdate
         Dim requestBaseUrl As String = InternetHelper.GetZalnevelOnlineUrl() & "/Update/update_v10_list.aspx"
         Dim response As Net.WebResponse = (New InternetSessionHelper).MakeWebRequest(requestBaseUrl, 30000)
         Dim result As New SerializableDictionary(Of String, UpdateFileListItem)
-        Using documentReader As XmlReader = XmlReader.Create(response.GetResponseStream())
+        ' Closing the reader closes the response stream, and with it the connection.
+        Using documentReader As XmlReader = XmlReader.Create(response.GetResponseStream(), New XmlReaderSettings With {.CloseInput = True})
             result.ReadXml(documentReader)
         End Using
         Return result

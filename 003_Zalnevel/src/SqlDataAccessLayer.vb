@@ -363,10 +363,11 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
         If (_isDisposed) Then
             Throw New ObjectDisposedException(Nothing)
         End If
-        If (Not [Enum].IsDefined(GetType(CommandBehavior), behavior)) Then
+        ' Behaviors are flags, so any combination of the defined values is valid
+        If ((behavior And Not (CommandBehavior.SingleResult Or CommandBehavior.SchemaOnly Or CommandBehavior.KeyInfo Or CommandBehavior.SingleRow Or CommandBehavior.SequentialAccess Or CommandBehavior.CloseConnection)) <> 0) Then
             Throw New ArgumentOutOfRangeException
         End If
-        Dim dr As SqlDataReader
+        Dim dr As SqlDataReader = Nothing
         Try
             Prepare("ExecuteReader")
             dr = _dbCommand.ExecuteReader(behavior)
@@ -374,7 +375,8 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
         Catch sqlex As SqlException
             Throw TranslateException(sqlex)
         Finally
-            If (behavior = CommandBehavior.CloseConnection) Then
+            ' A returned reader closes the connection itself when it is closed; only a failed call closes it here
+            If ((behavior And CommandBehavior.CloseConnection) = CommandBehavior.CloseConnection AndAlso dr Is Nothing) Then
                 Close()
             End If
         End Try
@@ -432,7 +434,7 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
                 End If
                 _dbCommand.Dispose()
             End If
-            If (_connectionOpened AndAlso Not _startNewTransaction AndAlso _dbConnection IsNot Nothing) Then
+            If (_connectionOpened AndAlso _startNewTransaction AndAlso _dbConnection IsNot Nothing) Then
                 ' If the parent object did not supply the transaction object, close and dispose
                 ' of the connection object. Otherwise, it's the parent object's responsibility.
                 If (_dbConnection.State <> 0) Then
@@ -454,7 +456,12 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
         If (_isDisposed) Then
             Throw New ObjectDisposedException(Nothing)
         End If
-        Return MemberwiseClone()
+        ' The copy gets its own command and adapter, and closes only a connection that it opened itself
+        Dim copy As SqlDataAccessLayer = DirectCast(MemberwiseClone(), SqlDataAccessLayer)
+        If (_dbCommand IsNot Nothing) Then copy._dbCommand = _dbCommand.Clone()
+        copy._dbAdapter = Nothing
+        copy._connectionOpened = False
+        Return copy
     End Function
     Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
         Return Clone()

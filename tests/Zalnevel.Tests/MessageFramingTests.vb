@@ -23,7 +23,24 @@ Public Class MessageFramingTests
         Assert.Equal("user", received.Content)
         Assert.Equal(sent.Checksum, received.Checksum)
         Assert.Equal(40, received.Checksum.Length)
+
+        ' A network stream may hand out the header in pieces.
+        Using stream As New MemoryStream()
+            sent.Write(stream)
+            Assert.Equal("user", GatekeeperMessage.Read(New TrickleStream(stream.ToArray()), Nothing, True).Content)
+        End Using
     End Sub
+
+    ''' <summary>A stream that hands out at most 16 bytes a read.</summary>
+    Private NotInheritable Class TrickleStream
+        Inherits MemoryStream
+        Public Sub New(bytes As Byte())
+            MyBase.New(bytes)
+        End Sub
+        Public Overrides Function Read(buffer As Byte(), offset As Integer, count As Integer) As Integer
+            Return MyBase.Read(buffer, offset, Math.Min(count, 16))
+        End Function
+    End Class
 
     <Fact>
     Public Sub EncryptedMessageNeedsTheClientAddress()
@@ -60,6 +77,16 @@ Public Class MessageFramingTests
                     Assert.Equal(Path.Combine(folder, "received", "backup.txt"), received.Content)
                     Assert.Equal("file body", File.ReadAllText(received.Content))
                 End Sub)
+            ' A file of the program folder travels as a path beginning with a period, and lands in the target directory.
+            Dim programFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileName(folder) & ".txt")
+            File.WriteAllText(programFile, "program file")
+            Try
+                Dim landed = RoundTrip(New GatekeeperMessage(MessageType.FileTransfer, programFile))
+                Assert.Equal(Path.Combine(folder, "received", Path.GetFileName(programFile)), landed.Content)
+                Assert.Equal("program file", File.ReadAllText(landed.Content))
+            Finally
+                File.Delete(programFile)
+            End Try
         Finally
             FileTransfer.TargetDirectory = Nothing
         End Try

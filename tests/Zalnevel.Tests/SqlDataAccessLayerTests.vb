@@ -44,4 +44,28 @@ Public Class SqlDataAccessLayerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ReaderBehaviorsAreFlags()
+        Using dal As New SqlDataAccessLayer
+            dal.CreateConnection(ConnectionString & ";Connect Timeout=1")
+            dal.Query = "[dbo].[G_Settings]"
+            Assert.Throws(Of ArgumentOutOfRangeException)(Function() dal.ExecuteReader(CType(64, CommandBehavior)))
+            ' A combination of defined behaviors passes the check and goes on to the server, which is not here.
+            Assert.IsNotType(Of ArgumentOutOfRangeException)(Record.Exception(Function() dal.ExecuteReader(CommandBehavior.SequentialAccess Or CommandBehavior.CloseConnection)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CloneHasItsOwnCommand()
+        Using dal As New SqlDataAccessLayer
+            dal.CreateConnection(ConnectionString)
+            dal.Query = "[dbo].[G_Settings]"
+            Using copy = DirectCast(DirectCast(dal, ICloneable).Clone(), SqlDataAccessLayer)
+                copy.Query = "[dbo].[G_Options]"
+                Assert.Equal("[dbo].[G_Options]", copy.Query)
+            End Using
+            Assert.Equal("[dbo].[G_Settings]", dal.Query)
+        End Using
+    End Sub
+
 End Class
