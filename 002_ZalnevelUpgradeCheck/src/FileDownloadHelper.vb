@@ -77,6 +77,8 @@ Public Class FileDownloadHelper
             End SyncLock
         End Using
 
+        ' What a failed download left behind is no file to keep, nor to run.
+        If _result <> FileDownloadResult.Success AndAlso System.IO.File.Exists(downloadFilePath) Then System.IO.File.Delete(downloadFilePath)
         Return _result
     End Function
 

@@ -195,6 +195,7 @@ Public Class UpgradeDialogTests
         End Using
         ' With the server gone the download fails, and says so.
         Assert.Equal(FileDownloadHelper.FileDownloadResult.DownloadError, New FileDownloadHelper().Download("http://127.0.0.1:5096/updates/file.exe", target & ".new"))
+        Assert.False(File.Exists(target & ".new"))
     End Sub
 
 End Class
