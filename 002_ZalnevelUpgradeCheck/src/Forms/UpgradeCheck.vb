@@ -11,7 +11,7 @@ Namespace Forms
 Public NotInheritable Class UpgradeCheck
     Private _canRun As Boolean = False
     Private Const FRAMEWORK_UPDATE_FILE As String = "ZalnevelFrameworkUpdate.exe"
-    Private ReadOnly CurrentNotificationStage As NotificationStage = Forms.UpgradeCheck.NotificationStage.Disabled
+    Private ReadOnly CurrentNotificationStage As NotificationStage = NotificationStage.Disabled
     Private ReadOnly UpgradeNotificationTitle As String = String.Empty
     Private ReadOnly UpgradeNotificationMessage As String = String.Empty
     Private ReadOnly CriticalBackColor As Color = Color.FromArgb(180, 90, 85)
@@ -40,12 +40,12 @@ Public NotInheritable Class UpgradeCheck
             If (enableStage1Notifications) Then
                 UpgradeNotificationTitle = "Important Updates Required"
                 UpgradeNotificationMessage = $"Due to upcoming Microsoft security updates, all Zalnevel computers must be running a current and fully-updated version of Microsoft Windows. Computers running Windows XP or Vista will no longer be compatible with Zalnevel and will need to be replaced. Window 7, 8, and 10 can be updated and brought into compliance. Please update your computer now. Thank you.{Environment.NewLine}{Environment.NewLine}Please note, this may take several minutes to complete.{Environment.NewLine}{Environment.NewLine}Would you like to Update Now?"
-                CurrentNotificationStage = Forms.UpgradeCheck.NotificationStage.Stage1
+                CurrentNotificationStage = NotificationStage.Stage1
             End If
             If (enableStage2Notifications) Then
                 UpgradeNotificationTitle = "Critical Updates Required"
                 UpgradeNotificationMessage = $"As a result of mandatory Microsoft and Zalnevel security requirements, we have identified some components on this computer that must be updated to continue running Zalnevel. Please update your computer now. Thank you.{Environment.NewLine}{Environment.NewLine}Please note, this may take several minutes to complete.{Environment.NewLine}{Environment.NewLine}Would you like to Update Now?"
-                CurrentNotificationStage = Forms.UpgradeCheck.NotificationStage.Stage2
+                CurrentNotificationStage = NotificationStage.Stage2
             End If
         End If
         ' This call is required by the designer.
@@ -57,7 +57,7 @@ Public NotInheritable Class UpgradeCheck
 
     End Sub
 
-    Private Sub UpgradeChecks_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub UpgradeCheck_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             Grid1.DataSource = Result.Requirements
             Select Case OverallResult
@@ -164,7 +164,7 @@ Public NotInheritable Class UpgradeCheck
             btnExit.Enabled = False
             WaitForm.ShowDialog("Downloading framework updater...", "Download Progress", AddressOf DownloadFrameworkInstallPackage)
             If _canRun Then
-                Dim process As Process = System.Diagnostics.Process.Start(FRAMEWORK_UPDATE_FILE)
+                Process.Start(FRAMEWORK_UPDATE_FILE)
                 closeDialog = True
             End If
         Catch ex As Exception
@@ -228,8 +228,6 @@ Public NotInheritable Class UpgradeCheck
         If (grid Is Nothing) Then
             Throw New ArgumentNullException("grid")
         End If
-
-        Dim innerForm As Boolean = grid.TopLevelControl IsNot Nothing AndAlso TypeOf grid.TopLevelControl Is XtraForm
 
         For Each view As Grid.GridView In grid.ViewCollection
             SetupGridView(view)

@@ -61,7 +61,7 @@ Public NotInheritable Class WaitForm
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' 不要变更此代码。请将清理代码放入上面的 Dispose(disposing As Boolean) 中。
+        ' Do not change this code.  Put cleanup code in Dispose(disposing As Boolean) above.
         Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
@@ -77,7 +77,7 @@ Partial Friend NotInheritable Class WaitProgressForm
         If (_hourglass IsNot Nothing) Then _hourglass.Enabled = False : _hourglass.Dispose()
     End Sub
 
-    Private Sub SingleFileTransfer_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub WaitProgressForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Size = New System.Drawing.Size(418, 90)
         ' Centers after resizing so the final size is used.
         Me.CenterToParent()

@@ -78,17 +78,16 @@ Public Class DotNetVersionsFromRegistry
                     ' An entry with Install = 1 and its own Version value is recorded directly
                     ' under its key name.
                     If versionKey.GetValue("Install", "").ToString() = "1" And Not String.IsNullOrEmpty(name) Then
-                        result(versionKeyName) = New Version(CStr(name))
+                        result(versionKeyName) = New Version(name)
                         ' this indicates that .NET v1.x through v4.4.x must be installed
                         ' but will not be accurate for determining v4.5+ due to the upgrade nature of .NET v4.5+
                         ' For .NET v4.5+ more verbose detection is required.
                     Else
                         ' This should only happen with .NET v4.5+
-                        Dim subNdpKey As RegistryKey = versionKey
                         ' Otherwise each child key, such as Client or Full under "v4", is
                         ' examined.
                         For Each subkeyName In versionKey.GetSubKeyNames()
-                            Dim subKey As RegistryKey = subNdpKey.OpenSubKey(subkeyName)
+                            Dim subKey As RegistryKey = versionKey.OpenSubKey(subkeyName)
                             name = CStr(subKey.GetValue("Version", ""))
 
                             If subKey.GetValue("Install", "").ToString() = "1" Then
