@@ -117,8 +117,8 @@ Imports System.IO
         Dim xCriticalFileIndex As Integer = Int32.MinValue
         Dim yIsCriticalFile As Boolean = False
         Dim yCriticalFileIndex As Integer = Int32.MinValue
-        Dim isXCriticalFile As Boolean
-        Dim isYCriticalFile As Boolean
+        Dim xIsPrimarySource As Boolean
+        Dim yIsPrimarySource As Boolean
 
         'x and y if they are critical files
         'and where they are to make sure the files are checked 
@@ -147,9 +147,9 @@ Imports System.IO
             Return 1 'y is a critical file and x is not so y gets called first
         Else
             'neither x or y are critical files
-            isXCriticalFile = x.Filename.Contains("\Zalnevel.")
-            isYCriticalFile = y.Filename.Contains("\Zalnevel.")
-            If isXCriticalFile AndAlso isYCriticalFile Then
+            xIsPrimarySource = x.Filename.Contains("\Zalnevel.")
+            yIsPrimarySource = y.Filename.Contains("\Zalnevel.")
+            If xIsPrimarySource AndAlso yIsPrimarySource Then
                 'x and y are critical files(zalnevel .NET files)
                 Dim xSegmentCount = x.Filename.Split("."c).Length
                 Dim ySegmentCount = y.Filename.Split("."c).Length
@@ -159,9 +159,9 @@ Imports System.IO
                 Return xSegmentCount.CompareTo(ySegmentCount)
             Else
                 'x or y is a critical file(zalnevel .NET file)
-                If isXCriticalFile Then
+                If xIsPrimarySource Then
                     Return -1 'x is a zalnevel file and y is not so x gets called first
-                ElseIf isYCriticalFile Then
+                ElseIf yIsPrimarySource Then
                     Return 1 'y is a zalnevel file and x is not so y gets called first
                 Else
                     'neither x or y are zalnevel critical files (DLLs, etc.)

@@ -62,7 +62,7 @@ Friend NotInheritable Class InternetHelper
 #Region " SSL Certificate Handling "
 
     Public Shared Function GetSslCertificate(ByVal rootUrl As Uri, ByVal doNotValidate As Boolean) As X509Certificate2
-        Dim port As ServicePoint = ServicePointManager.FindServicePoint(rootUrl)
+        Dim servicePoint As ServicePoint = ServicePointManager.FindServicePoint(rootUrl)
 
         ' We don't want other pooled connections to get this one so generate a unique name
         Dim connectionGroupName As String = Guid.NewGuid().ToString()
@@ -82,14 +82,14 @@ Friend NotInheritable Class InternetHelper
                 response.Close()
             End Using
 
-            If port.Certificate Is Nothing Then
+            If servicePoint.Certificate Is Nothing Then
                 Throw New InvalidOperationException(String.Format("No certificate found in ServicePointManager for '{0}'", rootUrl.DnsSafeHost))
             End If
-            Return New X509Certificate2(port.Certificate)
+            Return New X509Certificate2(servicePoint.Certificate)
 
         Finally
             ' force the connection to close in case something ever needs to re-fetch the cert afterwards
-            port.CloseConnectionGroup(connectionGroupName)
+            servicePoint.CloseConnectionGroup(connectionGroupName)
 
         End Try
     End Function

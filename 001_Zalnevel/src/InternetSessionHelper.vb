@@ -17,38 +17,38 @@ Friend Class InternetSessionHelper
     Friend Overridable Function MakeWebRequest(ByVal requestUrl As String, ByVal formData As NameValueCollection, Optional ByVal timeout As Integer = 30000) As WebResponse
 
         ServicePointManager.Expect100Continue = False
-        Dim r As HttpWebRequest = DirectCast(HttpWebRequest.Create(requestUrl), HttpWebRequest)
-        r.ContentType = "application/x-www-form-urlencoded"
-        r.KeepAlive = True
-        r.Method = "POST"
-        r.Proxy = Nothing
-        r.UserAgent = "Zalnevel_v" + Zalnevel.InternetHelper.GetProgramVersionDetail()
-        r.Timeout = timeout
+        Dim request As HttpWebRequest = DirectCast(HttpWebRequest.Create(requestUrl), HttpWebRequest)
+        request.ContentType = "application/x-www-form-urlencoded"
+        request.KeepAlive = True
+        request.Method = "POST"
+        request.Proxy = Nothing
+        request.UserAgent = "Zalnevel_v" + Zalnevel.InternetHelper.GetProgramVersionDetail()
+        request.Timeout = timeout
 
         'Pass cookie(s) we sent previously into the new request - restores our session(s).
-        r.CookieContainer = _cookieJar
+        request.CookieContainer = _cookieJar
 
         If formData Is Nothing Then
             'this is a get request so set content to 0
-            r.ContentLength = 0
+            request.ContentLength = 0
         Else
             Dim formDataBytes As Byte() = GetFormDataBytes(formData)
-            r.ContentLength = formDataBytes.Length
-            Using stream As Stream = r.GetRequestStream()
+            request.ContentLength = formDataBytes.Length
+            Using stream As Stream = request.GetRequestStream()
                 stream.Write(formDataBytes, 0, formDataBytes.Length)
             End Using
         End If
 
-        Dim res As WebResponse = r.GetResponse() ' actually issues the request
+        Dim response As WebResponse = request.GetResponse() ' actually issues the request
 
         'Get cookie header(s) from response - used to detect expired session(s).
-        Dim cookieHeader As String = _cookieJar.GetCookieHeader(r.RequestUri)
+        Dim cookieHeader As String = _cookieJar.GetCookieHeader(request.RequestUri)
         If Not String.IsNullOrEmpty(cookieHeader) Then
             Try
                 ' fix up the cookie path so the built-in cookie container accepts the cookie
                 ' for the folder of the requested url (path ending in '/')
-                Dim fixUpPath As String = r.RequestUri.AbsoluteUri
-                If Not r.RequestUri.AbsolutePath.EndsWith("/") Then
+                Dim fixUpPath As String = request.RequestUri.AbsoluteUri
+                If Not request.RequestUri.AbsolutePath.EndsWith("/") Then
                     fixUpPath = fixUpPath.Substring(0, fixUpPath.LastIndexOf("/"c) + 1)
                 End If
                 _cookieJar.SetCookies(New Uri(fixUpPath), cookieHeader)
@@ -61,13 +61,13 @@ Friend Class InternetSessionHelper
 
         ' A refused response is closed before the error is thrown, so its connection is freed.
         Try
-            InternetHelper.CheckResponseHeaders(res.Headers)
+            InternetHelper.CheckResponseHeaders(response.Headers)
         Catch
-            res.Close()
+            response.Close()
             Throw
         End Try
 
-        Return res
+        Return response
     End Function
 
     Public Overridable Function GetFormDataBytes(ByVal formData As NameValueCollection) As Byte()

@@ -37,17 +37,17 @@ Public NotInheritable Class Licensing
         End If
 
         'Call InitializeLicensingConfiguration if needed
-        Dim dalt As Zalnevel.AwsService.Api.Dal = Nothing
-        ' When settings are already initialized, dalt stays Nothing.
+        Dim apiDal As Zalnevel.AwsService.Api.Dal = Nothing
+        ' When settings are already initialized, apiDal stays Nothing.
         If Not _hostCentersSettings.IsLicensingInitialized Then
-            dalt = Licensing.InitializeLicensingConfiguration()
+            apiDal = Licensing.InitializeLicensingConfiguration()
         End If
 
         ' This must be read after initialization, because without an override it comes from
         ' _hostCentersSettings, which InitializeLicensingConfiguration has just replaced.
         If Licensing.IsUsingLicensingAPI Then
             If _clientApi Is Nothing Then
-                _clientApi = New LicensingClientApi(dalt, _hostCentersSettings.Ikn, Licensing.PCLSPort, Licensing.IsLogEnabled)
+                _clientApi = New LicensingClientApi(apiDal, _hostCentersSettings.Ikn, Licensing.PCLSPort, Licensing.IsLogEnabled)
             End If
             ' Only one client is kept per mode, so GetClient returns the instance that matches
             ' IsUsingLicensingAPI.
@@ -63,31 +63,31 @@ Public NotInheritable Class Licensing
     End Sub
 
     Private Shared Function InitializeLicensingConfiguration() As Dal
-        Dim stopWatch As LogWriter = Nothing
+        Dim logWriter As LogWriter = Nothing
         If IsLogEnabled Then
-            stopWatch = New LogWriter()
-            stopWatch.StartStopWatch()
+            logWriter = New LogWriter()
+            logWriter.StartStopWatch()
         End If
         Dim FunctionName As String = "[InitializeLicensingConfiguration]"
         Dim ApiEndpoint As String = "v1/licensingConfiguration"
         Dim signatureHelper As New SignatureHelper()
         Dim contentSignature As New ContentSignature(signatureHelper.SignatureHeader, signatureHelper.B1, signatureHelper.B2)
-        Dim dalt As Dal = New Dal(LicensingApiAddress, contentSignature, Nothing, Nothing)
-        Dim iKN As Integer?
+        Dim configurationDal As Dal = New Dal(LicensingApiAddress, contentSignature, Nothing, Nothing)
+        Dim ikn As Integer?
         ' InstallKey is either "" or 8 digits, so this parse cannot fail. An empty key sends
         ' IKN as Nothing.
-        If Not String.IsNullOrEmpty(InstallKey) Then iKN = Integer.Parse(InstallKey)
-        Dim request As New ConfigRequest With {.IKN = iKN, .Port = Licensing.PCLSPort, .TimeStamp = dalt.GetTimeStamp()}
+        If Not String.IsNullOrEmpty(InstallKey) Then ikn = Integer.Parse(InstallKey)
+        Dim request As New ConfigRequest With {.IKN = ikn, .Port = Licensing.PCLSPort, .TimeStamp = configurationDal.GetTimeStamp()}
 
         Dim serviceResponse As ServiceResponse(Of ConfigResponse)
 
         ' Transport or parse failures are not rethrown. They are logged when logging is on and
         ' treated as no reply.
         Try
-            serviceResponse = dalt.PostSyncT(Of ConfigResponse)(ApiEndpoint, request)
+            serviceResponse = configurationDal.PostSyncT(Of ConfigResponse)(ApiEndpoint, request)
         Catch ex As Exception
-            If stopWatch IsNot Nothing Then
-                stopWatch.WriteLogMessage($"{FunctionName} {ApiEndpoint}, {ex}")
+            If logWriter IsNot Nothing Then
+                logWriter.WriteLogMessage($"{FunctionName} {ApiEndpoint}, {ex}")
             End If
             serviceResponse = Nothing
         End Try
@@ -149,8 +149,8 @@ Public NotInheritable Class Licensing
 
             ' Logging the raw error body is the only trace left of a failed call. The settings
             ' stay at the legacy defaults just assigned.
-            If dalt IsNot Nothing AndAlso Not String.IsNullOrEmpty(dalt.RawErrorContent) AndAlso stopWatch IsNot Nothing Then
-                stopWatch.WriteLogMessage($"{FunctionName} {ApiEndpoint}, {dalt.RawErrorContent}")
+            If configurationDal IsNot Nothing AndAlso Not String.IsNullOrEmpty(configurationDal.RawErrorContent) AndAlso logWriter IsNot Nothing Then
+                logWriter.WriteLogMessage($"{FunctionName} {ApiEndpoint}, {configurationDal.RawErrorContent}")
             End If
         End If
 
@@ -166,9 +166,9 @@ Public NotInheritable Class Licensing
 
 
         ' This runs only when no check above threw, so failed validations log no duration.
-        If stopWatch IsNot Nothing Then
-            stopWatch.WriteLogMessage($"{FunctionName} {ApiEndpoint} Duration: {stopWatch.GetElapsedMilliseconds()}")
-            stopWatch.Dispose()
+        If logWriter IsNot Nothing Then
+            logWriter.WriteLogMessage($"{FunctionName} {ApiEndpoint} Duration: {logWriter.GetElapsedMilliseconds()}")
+            logWriter.Dispose()
         End If
 
 
@@ -427,7 +427,7 @@ Public NotInheritable Class Licensing
     Public Shared ReadOnly Property DefaultServerPort As Integer
         Get
             'Used to look up Cloud Hosted limited information when the GUI needs to look up CloudHosting Information
-            Return 2020
+            Return Constants.ServerListeningPort
         End Get
     End Property
 

@@ -627,13 +627,13 @@ Public NotInheritable Class LicensingClient
         _dalPort = Licensing.DefaultServerPort
         Try
             Dim config = GetZalnevelConfig()
-            Dim adressObj = config.AppSettings.Settings("PCLSAddress")
-            Dim portObj = config.AppSettings.Settings("PCLSPort")
+            Dim addressSetting = config.AppSettings.Settings("PCLSAddress")
+            Dim portSetting = config.AppSettings.Settings("PCLSPort")
 
-            If adressObj IsNot Nothing Then
-                _dalHostAddress = adressObj.Value
+            If addressSetting IsNot Nothing Then
+                _dalHostAddress = addressSetting.Value
             End If
-            If portObj IsNot Nothing AndAlso Integer.TryParse(portObj.Value, _dalPort) = False Then
+            If portSetting IsNot Nothing AndAlso Integer.TryParse(portSetting.Value, _dalPort) = False Then
                 _dalPort = Licensing.DefaultServerPort
             End If
         Finally
@@ -658,8 +658,7 @@ Public NotInheritable Class LicensingClient
                 zalnevelExePath = Path.Combine(progfiles, "Zalnevel.exe")
             End If
         End If
-        Dim config = ConfigurationManager.OpenExeConfiguration(zalnevelExePath)
-        Return config
+        Return ConfigurationManager.OpenExeConfiguration(zalnevelExePath)
     End Function
 
     ''' <summary>
@@ -676,7 +675,7 @@ Public NotInheritable Class LicensingClient
         _currentUser = Nothing
 
         ' Connect to the licensing server
-        _dalClient = New TcpClient With {.ExclusiveAddressUse = True, .NoDelay = True, .ReceiveTimeout = 5000, .SendTimeout = 5000}
+        _dalClient = New TcpClient With {.ExclusiveAddressUse = True, .NoDelay = True, .ReceiveTimeout = Constants.NetworkReceiveTimeout, .SendTimeout = Constants.NetworkSendTimeout}
 
         _dalClient.Connect(_dalHostAddress, _dalPort)
 
@@ -795,11 +794,11 @@ Public NotInheritable Class LicensingClient
                 If Not String.IsNullOrEmpty(Environment.UserDomainName) Then requestObject.LoggedOnUsername = Environment.UserDomainName & "\"
                 requestObject.LoggedOnUsername &= Environment.UserName
 
-                Dim response1 = SendMessage(New GatekeeperMessage(MessageType.LoginStepTwo, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
+                Dim stepTwoResponse = SendMessage(New GatekeeperMessage(MessageType.LoginStepTwo, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
 
-                If response1.Type = MessageType.LoginFailed Then
+                If stepTwoResponse.Type = MessageType.LoginFailed Then
                     _logger.WriteToLog($"Legacy Logon Duration: {_logger.ElapsedTime}")
-                    Throw New UnauthorizedAccessException(response1.Content)
+                    Throw New UnauthorizedAccessException(stepTwoResponse.Content)
                 End If
 
                 ' If everything goes right, a connection string is built for the server, along with a _
@@ -808,7 +807,7 @@ Public NotInheritable Class LicensingClient
                 ' This will exit with a success on receiving a valid connection string otherwise _
                 ' the call will throw an exception if the credentials are not validated by the server. _
                 ' The client should catch those.
-                ProcessLoginResponseStepTwo(response1)
+                ProcessLoginResponseStepTwo(stepTwoResponse)
 
                 If _currentUser IsNot Nothing AndAlso _currentUser.Identity.IsAuthenticated Then
                     _currentUsername = username
@@ -874,14 +873,14 @@ Public NotInheritable Class LicensingClient
             requestObject.MachineName = Environment.MachineName
             requestObject.MachineDateTime = DateTime.Now
 
-            Dim response1 = SendMessage(New GatekeeperMessage(MessageType.ReLoginStepTwo, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
+            Dim stepTwoResponse = SendMessage(New GatekeeperMessage(MessageType.ReLoginStepTwo, LicensingHelper.SerializeMessageContent(requestObject), LocalEndPointAddress), True)
 
 
-            If response1.Type = MessageType.LoginFailed Then
-                Return GetReLoginResponse(False, response1.Content)
+            If stepTwoResponse.Type = MessageType.LoginFailed Then
+                Return GetReLoginResponse(False, stepTwoResponse.Content)
             Else
 
-                Dim responseContent() As Byte = response1.RawContent
+                Dim responseContent() As Byte = stepTwoResponse.RawContent
 
                 If responseContent IsNot Nothing AndAlso responseContent.Length > 0 Then
                     Dim logonResponse = LicensingHelper.DeserializeMessageContent(Of MessageTypes.LogonResponse)(responseContent)
@@ -1234,9 +1233,9 @@ Public NotInheritable Class LicensingClient
 
     Private Function HashPasswordWithExistingSalt(salt() As Byte, plainTextPassword As String) As SaltAndHash
         Dim clientPasswordHash = New ClientPasswordHash()
-        Dim enhancePasswordHash = New SaltAndHash(salt, clientPasswordHash.HashPassword(salt, plainTextPassword))
+        Dim enhancedPasswordHash = New SaltAndHash(salt, clientPasswordHash.HashPassword(salt, plainTextPassword))
         clientPasswordHash.ClearBytes()
-        Return enhancePasswordHash
+        Return enhancedPasswordHash
     End Function
 
     Public Function ResetPassword(zalnevelUserId As Integer) As Boolean Implements ILicensingClient.ResetPassword
@@ -1388,21 +1387,21 @@ Public NotInheritable Class LicensingClient
         If writeToLog AndAlso _isLogEnabled Then
 
             ' just dump these here
-            Dim s1 = New StringBuilder(20000)
-            s1.AppendLine("ServerFileList Start")
+            Dim serverFileLog = New StringBuilder(20000)
+            serverFileLog.AppendLine("ServerFileList Start")
             For Each fileItem As MessageTypes.FileList In _serverFileList
-                s1.AppendLine($"    {fileItem.Checksum} {fileItem.Filename}")
+                serverFileLog.AppendLine($"    {fileItem.Checksum} {fileItem.Filename}")
             Next
 
-            _logger.WriteToLog(s1.ToString())
+            _logger.WriteToLog(serverFileLog.ToString())
             _logger.WriteToLog("ServerFileList End")
 
-            Dim s2 = New StringBuilder(20000)
-            s2.AppendLine("ClientFileList Start")
+            Dim clientFileLog = New StringBuilder(20000)
+            clientFileLog.AppendLine("ClientFileList Start")
             For Each key In _clientFileChecksums.Keys
-                s2.AppendLine($"    {_clientFileChecksums(key)} {key}")
+                clientFileLog.AppendLine($"    {_clientFileChecksums(key)} {key}")
             Next
-            _logger.WriteToLog(s2.ToString())
+            _logger.WriteToLog(clientFileLog.ToString())
             _logger.WriteToLog("ClientFileList End")
         End If
 
@@ -1969,13 +1968,13 @@ Public NotInheritable Class LicensingClient
         Dim hashedBytes() As Byte
         Try
             ' the salt is in the connection response message
-            Dim connectResponse As MessageTypes.LogonResponse = LicensingHelper.DeserializeMessageContent(Of MessageTypes.LogonResponse)(response.RawContent)
+            Dim loginResponse As MessageTypes.LogonResponse = LicensingHelper.DeserializeMessageContent(Of MessageTypes.LogonResponse)(response.RawContent)
 
             ' include the salt in with the password before the hash operation
             Dim enhancedPasswordHash As New ClientPasswordHash()
 
             ' hash the salt plus the plain password
-            hashedBytes = enhancedPasswordHash.HashPassword(connectResponse.SaltBytes, plainTextPassword)
+            hashedBytes = enhancedPasswordHash.HashPassword(loginResponse.SaltBytes, plainTextPassword)
 
         Catch ex As Exception
 
@@ -1999,13 +1998,13 @@ Public NotInheritable Class LicensingClient
         Dim responseContent() As Byte = response.RawContent
         If responseContent IsNot Nothing AndAlso responseContent.Length > 0 Then
             Try
-                Dim connectResponse As MessageTypes.LogonResponse = LicensingHelper.DeserializeMessageContent(Of MessageTypes.LogonResponse)(responseContent)
-                _currentUser = connectResponse.UserPrincipal
+                Dim loginResponse As MessageTypes.LogonResponse = LicensingHelper.DeserializeMessageContent(Of MessageTypes.LogonResponse)(responseContent)
+                _currentUser = loginResponse.UserPrincipal
 
                 'Split datasource information of connection string into primary and failover partner string if either exist.
                 Dim failOverPartner = String.Empty
 
-                Dim connStringBuilder = New SqlConnectionStringBuilder(connectResponse.ConnectionString)
+                Dim connStringBuilder = New SqlConnectionStringBuilder(loginResponse.ConnectionString)
 
                 'Detach Primary Server address
                 Dim dataSource = connStringBuilder.DataSource.Replace("tcp:", String.Empty)
@@ -2035,9 +2034,9 @@ Public NotInheritable Class LicensingClient
                 _connectionString = connStringBuilder.ConnectionString
 
                 ' Reporting
-                If Not String.IsNullOrEmpty(connectResponse.ConnectionStringForReporting) Then
+                If Not String.IsNullOrEmpty(loginResponse.ConnectionStringForReporting) Then
 
-                    connStringBuilder = New SqlConnectionStringBuilder(connectResponse.ConnectionStringForReporting)
+                    connStringBuilder = New SqlConnectionStringBuilder(loginResponse.ConnectionStringForReporting)
 
                 End If
 

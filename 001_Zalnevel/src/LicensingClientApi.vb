@@ -497,8 +497,8 @@ Public Class LicensingClientApi : Implements ILicensingClient
                 ' The id is stored before the token is converted from the response.
                 _schoolId = schoolIdToChangeTo
 
-                Dim c = New ObjectConverter
-                _schoolToken = c.DtoSchoolChangedResponseToLicensingSchoolChangedResponse(
+                Dim objectConverter = New ObjectConverter
+                _schoolToken = objectConverter.DtoSchoolChangedResponseToLicensingSchoolChangedResponse(
                                                         serviceResponse.Response)
             End If
         Else
@@ -545,7 +545,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
         If String.IsNullOrEmpty(password) Then Throw New ArgumentNullException(NameOf(password))
         ' Verify that the instance has been initialized.
         If Not Me.IsConnected Then
-            Throw New ApplicationException("Licensing API: not configured and connected")
+            Throw New ApplicationException(Licensing.ApiErr & "not configured and connected")
         End If
 
         ' A user logon ends any device logon of this client.
@@ -755,7 +755,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
         ' Only 200 counts as success. Other 2xx codes are treated as failures.
         If Not serviceResponse.HTTPStatus = 200 Then
             RaiseEvent ErrorEncountered(
-                 New Exception(String.Format("{0}{1} {2} returned HTTPStatus {3}", "Licensing API: ",
+                 New Exception(String.Format("{0}{1} {2} returned HTTPStatus {3}", Licensing.ApiErr,
                                              callingMethod, endPoint, serviceResponse.HTTPStatus)))
 
             _logger.WriteToLog(
@@ -1160,7 +1160,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
         ' Returns before the wait. The worker still finishes and sets its event on its own.
         If serviceResponse Is Nothing Then Return New List(Of FileList)
 
-        Dim serverFileProperties = DirectCast(serviceResponse.Response.Files, List(Of zalnevel.select.aws.licensing.dto.FileProperties))
+        Dim serverFileProperties = serviceResponse.Response.Files
         ' Wait for Client file checksum event to be signaled.
         _clientFilesChecksumEvent.WaitOne()
 
@@ -1475,7 +1475,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
         If String.IsNullOrEmpty(userName) Then Throw New ArgumentNullException("username")
         If String.IsNullOrEmpty(password) Then Throw New ArgumentNullException(NameOf(password))
         ' Verify that the instance has been initialized.
-        If Not Me.IsConnected Then Throw New ApplicationException("Licensing API: not configured and connected")
+        If Not Me.IsConnected Then Throw New ApplicationException(Licensing.ApiErr & "not configured and connected")
 
         If Not IsLoggedOn Then Return GetReLoginResponse(False, "Login failed: the user must already be logged in to relogin\unlock Zalnevel.")
 
@@ -1782,7 +1782,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
         If serviceResponse.Response.Status.HasError AndAlso
            serviceResponse.Response.Status.Message = "Time Drift Error" Then
             RaiseEvent ErrorEncountered(
-                New Exception("Licensing API: " & "StatusUpdate is reporting a Time Drift Error." &
+                New Exception(Licensing.ApiErr & "StatusUpdate is reporting a Time Drift Error." &
                               Environment.NewLine &
                               Environment.NewLine &
                               "The clock on your computer is not accurate." &
@@ -1902,7 +1902,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
     ''' Handles this instance's own ErrorEncountered, so every raised error is logged whether or not
     ''' an outside subscriber exists.
     ''' </summary>
-    Private Sub LicensingClient_ErrorEncountered(ex As Exception) Handles Me.ErrorEncountered
+    Private Sub LicensingClientApi_ErrorEncountered(ex As Exception) Handles Me.ErrorEncountered
         If ex IsNot Nothing Then _logger.WriteToLog("Error: " & ex.ToString())
     End Sub
 
@@ -1922,7 +1922,7 @@ Public Class LicensingClientApi : Implements ILicensingClient
             If zalnevelUserId < 1 Then zalnevelUserId = -1
         End If
 
-        Dim component As EventLogComponent = 0
+        Dim component As EventLogComponent = EventLogComponent.LicensingClient
         Try
             DataTypes.EventLog.RecordEvent(severity, logType, component, zalnevelUserId, schoolId, message)
 

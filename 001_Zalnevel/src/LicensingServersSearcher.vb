@@ -45,7 +45,7 @@ Public Class LicensingServersSearcher
                 Dim msgSend As Byte() = Encoding.ASCII.GetBytes("Zalnevel")
 
                 ' Initialize the server finder information
-                Dim serverFinderInfo As New ServerFinderInformation() With {.BroadcastClient = broadcastSenderPort, .BroadcastEndPoint = New IPEndPoint(broadcastAddress, 2021)}
+                Dim serverFinderInfo As New ServerFinderInformation() With {.BroadcastClient = broadcastSenderPort, .BroadcastEndPoint = New IPEndPoint(broadcastAddress, Constants.BroadcastListeningPort)}
 
                 ' Broadcast the server finder message
                 serverFinderInfo.BroadcastClient.Send(msgSend, msgSend.Length, serverFinderInfo.BroadcastEndPoint)

@@ -78,9 +78,7 @@ Public Class LogWriter
 
         Me._stopWatch.Stop()
 
-        Dim elapsed As Double
-        elapsed = Me._stopWatch.Elapsed.TotalMilliseconds
-        Return elapsed
+        Return Me._stopWatch.Elapsed.TotalMilliseconds
     End Function
 
 #End Region
