@@ -918,13 +918,13 @@ Public Class LicensingClientApi : Implements ILicensingClient
             ' Create a new temp password credential value from an existing password using a userid value.
             Dim hashAndSalt As SaltAndHash
             hashAndSalt = HashPasswordWithExistingSalt(saltAndHash.SaltBytes, newPassword)
-            Dim tempNewPassword As String = Convert.ToBase64String(hashAndSalt.HashBytes)
-            ' Extract password value from token.
-            Dim token As String = Convert.ToBase64String(saltAndHash.HashBytes)
+            Dim candidateHash As String = Convert.ToBase64String(hashAndSalt.HashBytes)
+            ' The stored hash of the earlier password.
+            Dim storedHash As String = Convert.ToBase64String(saltAndHash.HashBytes)
 
             ' Ordinal comparison of the Base64 strings amounts to a byte-for-byte comparison of
             ' the hashes.
-            If tempNewPassword.Equals(token, StringComparison.Ordinal) Then
+            If candidateHash.Equals(storedHash, StringComparison.Ordinal) Then
                 valueFound = True
                 Exit For
             End If
