@@ -48,21 +48,20 @@ Public Class ClientPasswordHash
             Throw New ArgumentNullException("PlainTextPassword", "PlainTextPassword cannot be blank.")
         End If
         If _salt Is Nothing Then
-            Using m_RNGProvider As New RNGCryptoServiceProvider()
+            Using rngProvider As New RNGCryptoServiceProvider()
                 _salt = New Byte(HASH_SIZE - 1) {}
-                m_RNGProvider.GetBytes(_salt)
+                rngProvider.GetBytes(_salt)
             End Using
         End If
 
-        Using m_EncryptPassword1 As New Rfc2898DeriveBytes(_plainTextPassword, _salt, ITERATIONS)
-            _encryptedPassword = m_EncryptPassword1.GetBytes(HASH_SIZE)
+        Using deriveBytes As New Rfc2898DeriveBytes(_plainTextPassword, _salt, ITERATIONS)
+            _encryptedPassword = deriveBytes.GetBytes(HASH_SIZE)
         End Using
     End Sub
 
     Public Function HashPassword(salt As Byte(), plainTextPassword As String) As Byte()
-        Using m_EncryptPassword1 As New Rfc2898DeriveBytes(plainTextPassword, salt, ITERATIONS)
-            Dim result As Byte() = m_EncryptPassword1.GetBytes(HASH_SIZE)
-            Return result
+        Using deriveBytes As New Rfc2898DeriveBytes(plainTextPassword, salt, ITERATIONS)
+            Return deriveBytes.GetBytes(HASH_SIZE)
         End Using
     End Function
 

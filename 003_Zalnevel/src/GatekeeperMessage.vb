@@ -2,10 +2,10 @@ Imports System.IO
 Imports System.Text
 
 Public Class GatekeeperMessage
-    Private Const SH As Byte = &H1
-    Private Const SX As Byte = &H2
-    Private Const EX As Byte = &H3
-    Private Const ET As Byte = &H4
+    Private Const SOH As Byte = &H1
+    Private Const STX As Byte = &H2
+    Private Const ETX As Byte = &H3
+    Private Const EOT As Byte = &H4
     Private Const US As Byte = &H1F
 
     Public Const HeaderLength As Byte = 31
@@ -105,10 +105,7 @@ Public Class GatekeeperMessage
         End If
 
         ' Transform bytes to content
-        Dim msg As GatekeeperMessage = Parse(messageBytes, endPoint)
-
-        ' Return the response to the caller
-        Return msg
+        Return Parse(messageBytes, endPoint)
     End Function
 
     Public Sub Write(outputStream As Stream, Optional isCalledFromClient As Boolean = False)
@@ -128,7 +125,7 @@ Public Class GatekeeperMessage
         ' First write the message header
 
         Dim headerBytes As Byte() = New Byte(HeaderLength - 1) {}
-        headerBytes(LocationMessageHeaderStart) = SH
+        headerBytes(LocationMessageHeaderStart) = SOH
         headerBytes(LocationMessageType) = CByte(_type)
         headerBytes(2) = US
         If _encrypted Then headerBytes(LocationEncrypted) = &H1 Else headerBytes(LocationEncrypted) = &H0
@@ -143,10 +140,10 @@ Public Class GatekeeperMessage
                 length = contentToWrite.Length
         End Select
 
-        BitConverter.GetBytes(length).CopyTo(headerBytes, 5)
+        BitConverter.GetBytes(length).CopyTo(headerBytes, LocationContentLength)
         headerBytes(9) = US
-        _checksum.CopyTo(headerBytes, 10)
-        headerBytes(30) = SX
+        _checksum.CopyTo(headerBytes, LocationContentChecksum)
+        headerBytes(30) = STX
 
         outputStream.Write(headerBytes, 0, headerBytes.Length)
 
@@ -167,8 +164,8 @@ Public Class GatekeeperMessage
             Using stream = New MemoryStream(contentToWrite)
                 StreamHelper.ProcessStreamInChunks(stream, outputStream, contentToWrite.Length)
             End Using
-            outputStream.WriteByte(EX)
-            outputStream.WriteByte(ET)
+            outputStream.WriteByte(ETX)
+            outputStream.WriteByte(EOT)
         End If
     End Sub
 
@@ -201,7 +198,7 @@ Public Class GatekeeperMessage
         If messageBytes.Length < MinimumMessageLength Then Throw New FormatException("Invalid message format; 1000.1")
 
         ' Get the end transmission byte
-        If messageBytes(messageBytes.Length - 1) <> ET Then
+        If messageBytes(messageBytes.Length - 1) <> EOT Then
             ' Sometimes the message byte buffer may contain trailing zeros, so skip them if present
             Dim index As Integer = messageBytes.Length - 1
             Do
@@ -214,8 +211,8 @@ Public Class GatekeeperMessage
                 Array.Resize(messageBytes, index + 1)
             End If
 
-            ' Ensure we trimmed down to the last bytes being ET
-            If messageBytes(messageBytes.Length - 1) <> ET Then Throw New FormatException("Invalid message format; 1001.5")
+            ' Ensure we trimmed down to the last bytes being EOT
+            If messageBytes(messageBytes.Length - 1) <> EOT Then Throw New FormatException("Invalid message format; 1001.5")
         End If
 
         ' Gather header data
@@ -265,11 +262,11 @@ Public Class GatekeeperMessage
         If headerBytes Is Nothing OrElse headerBytes.Length = 0 Then Throw New FormatException("Invalid message format; 1000.0")
 
         ' Verify beginning and ending data
-        If headerBytes(LocationMessageHeaderStart) <> SH Then Throw New FormatException("Invalid message format; 1001.0")
+        If headerBytes(LocationMessageHeaderStart) <> SOH Then Throw New FormatException("Invalid message format; 1001.0")
         If headerBytes(2) <> US Then Throw New FormatException("Invalid message format; 1001.1")
         If headerBytes(4) <> US Then Throw New FormatException("Invalid message format; 1001.2")
         If headerBytes(9) <> US Then Throw New FormatException("Invalid message format; 1001.3")
-        If headerBytes(30) <> SX Then Throw New FormatException("Invalid message format; 1001.4")
+        If headerBytes(30) <> STX Then Throw New FormatException("Invalid message format; 1001.4")
     End Sub
 
 End Class

@@ -122,7 +122,7 @@ Public NotInheritable Class LicensingClient
 
   Public Shared ReadOnly Property DefaultServerPort() As Integer
     Get
-      Return 2020
+      Return Constants.ServerListeningPort
     End Get
   End Property
 
@@ -654,8 +654,8 @@ Public NotInheritable Class LicensingClient
     _dalClient = New TcpClient
     _dalClient.ExclusiveAddressUse = True
     _dalClient.NoDelay = True
-    _dalClient.ReceiveTimeout = 5000
-    _dalClient.SendTimeout = 5000
+    _dalClient.ReceiveTimeout = Constants.NetworkReceiveTimeout
+    _dalClient.SendTimeout = Constants.NetworkSendTimeout
     _dalClient.Connect(_dalHostAddress, _dalPort)
     _dispatcher = New MessageDispatcher(_dalClient, AddressOf ProcessResponseEventCallback)
     Try 'a failed connect closes the connection and its dispatcher before the error goes on
@@ -2275,7 +2275,7 @@ Public NotInheritable Class LicensingClient
         Dim search As ServerFinderInformation
         search = New ServerFinderInformation
         search.BroadcastClient = broadcastClient
-        search.BroadcastEndPoint = New System.Net.IPEndPoint(broadcastAddress, 2021)
+        search.BroadcastEndPoint = New System.Net.IPEndPoint(broadcastAddress, Constants.BroadcastListeningPort)
         search.BroadcastClient.Send(sendBytes, sendBytes.Length, search.BroadcastEndPoint)
         searchThread = New Thread(AddressOf LicensingClient.SearchForLicensingServersResponse)
         searchThread.Name = "LicensingClient.SearchForLicensingServers"

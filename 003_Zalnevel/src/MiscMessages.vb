@@ -71,11 +71,11 @@
 				' Splits at the first "@", so the suffix keeps any later "@" characters.
 				Dim suffix As String = Value.Substring(Value.IndexOf("@"))
 				Dim prefix As String = Value.Substring(0, Value.IndexOf("@"))
-				' days is the number of leading characters left visible: 3, or 1 when the part
-				' before the "@" is under six characters.
-				Dim days As Integer = 3
-				If prefix.Length < 6 Then days = 1
-				Return $"{Left(prefix, days).PadRight(prefix.Length, "*"c)}{suffix}"
+				' The number of leading characters left visible: 3, or 1 when the part before the
+				' "@" is under six characters.
+				Dim visibleCharacters As Integer = 3
+				If prefix.Length < 6 Then visibleCharacters = 1
+				Return $"{Left(prefix, visibleCharacters).PadRight(prefix.Length, "*"c)}{suffix}"
 			ElseIf IsNumeric(Value) Then
 				' Only the last four characters are kept, e.g. "5551234567" gives
 				' "***-***-4567". Right returns the whole string when it is shorter, so "12"

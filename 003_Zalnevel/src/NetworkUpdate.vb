@@ -13,13 +13,13 @@ End Class
 Public NotInheritable Class OnlineUpdate
     Public Shared Function UpdateLogin(ByVal companyId As Integer, ByVal databaseId As Integer, ByVal licensingVersion As Version) As String
         Dim requestBaseUrl As String = InternetHelper.GetZalnevelOnlineUrl() & "/Update/update_v10.aspx"
-        Dim checkSaltParams As New Specialized.NameValueCollection(3)
-        checkSaltParams.Add("BID", companyId.ToString())
-        checkSaltParams.Add("DID", databaseId.ToString())
-        checkSaltParams.Add("VER", GetAssemblyVersion(Assembly.GetCallingAssembly))
-        checkSaltParams.Add("LCV", GetAssemblyVersion(Assembly.GetExecutingAssembly))
-        checkSaltParams.Add("LCS", FormatVersion(licensingVersion))
-        Dim response As Net.WebResponse = (New InternetSessionHelper).MakeWebRequest(requestBaseUrl, checkSaltParams, 30000)
+        Dim formData As New Specialized.NameValueCollection(3)
+        formData.Add("BID", companyId.ToString())
+        formData.Add("DID", databaseId.ToString())
+        formData.Add("VER", GetAssemblyVersion(Assembly.GetCallingAssembly))
+        formData.Add("LCV", GetAssemblyVersion(Assembly.GetExecutingAssembly))
+        formData.Add("LCS", FormatVersion(licensingVersion))
+        Dim response As Net.WebResponse = (New InternetSessionHelper).MakeWebRequest(requestBaseUrl, formData, 30000)
         Return InternetHelper.GetResponseBody(response)
     End Function
 
@@ -78,13 +78,13 @@ Public NotInheritable Class OnlineUpdate
             ''// HID - update history id on online server
             ''// BID - Company Id
             ''// VER - Updated Client Version
-            Dim checkSaltParams As New Specialized.NameValueCollection(3)
-            checkSaltParams.Add("HID", historyId.ToString())
-            checkSaltParams.Add("BID", companyId.ToString())
-            checkSaltParams.Add("VER", newVersion)
+            Dim formData As New Specialized.NameValueCollection(3)
+            formData.Add("HID", historyId.ToString())
+            formData.Add("BID", companyId.ToString())
+            formData.Add("VER", newVersion)
 
             Dim internetSession As New InternetSessionHelper()
-            internetSession.MakeWebRequest(requestBaseUrl, checkSaltParams, 30000).Close()
+            internetSession.MakeWebRequest(requestBaseUrl, formData, 30000).Close()
         Catch
         End Try
     End Sub

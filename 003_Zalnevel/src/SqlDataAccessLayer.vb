@@ -17,7 +17,7 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
     Private _startNewTransaction As Boolean = False
     Private _disableSqlInjectionChecks As Boolean = False
     Private _isDisposed As Boolean = False
-    Private _regExObj As Regex = Nothing
+    Private _sqlInjectionRegex As Regex = Nothing
     Private Shared _callDurationBegin As DateTime
     Private Shared _eventId As Integer = 0
 
@@ -103,7 +103,7 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
         _startNewTransaction = False
         _disableSqlInjectionChecks = False
         _isDisposed = False
-        _regExObj = Nothing
+        _sqlInjectionRegex = Nothing
     End Sub
 
 
@@ -437,8 +437,8 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
             If (_connectionOpened AndAlso _startNewTransaction AndAlso _dbConnection IsNot Nothing) Then
                 ' If the parent object did not supply the transaction object, close and dispose
                 ' of the connection object. Otherwise, it's the parent object's responsibility.
-                If (_dbConnection.State <> 0) Then
-                    ' If state is 0, the connection is closed - don't try to close it again or you'll get an exception
+                If (_dbConnection.State <> ConnectionState.Closed) Then
+                    ' A closed connection is not closed again, or you'll get an exception
                     _dbConnection.Close()
                 End If
                 _dbConnection.Dispose()
@@ -476,11 +476,11 @@ Public NotInheritable Class SqlDataAccessLayer : Implements ICloneable, IDisposa
             ' Unit tests and other internal code may disable the check so tests of data content may proceed. 
             Return
         End If
-        If (Me._regExObj Is Nothing) Then
-            _regExObj = New Regex(";*'*(--)*(\057\052)*(\052\057)*(xp_)*", (RegexOptions.IgnoreCase Or RegexOptions.Compiled))
+        If (Me._sqlInjectionRegex Is Nothing) Then
+            _sqlInjectionRegex = New Regex(";*'*(--)*(\057\052)*(\052\057)*(xp_)*", (RegexOptions.IgnoreCase Or RegexOptions.Compiled))
         End If
-        If (_regExObj.IsMatch(value)) Then
-            Dim matches As MatchCollection = _regExObj.Matches(value)
+        If (_sqlInjectionRegex.IsMatch(value)) Then
+            Dim matches As MatchCollection = _sqlInjectionRegex.Matches(value)
             For Each m As Match In matches
                 If m.Value.Trim() <> String.Empty Then
                     Throw New ArgumentException("Parameter value contains invalid characters.", value)

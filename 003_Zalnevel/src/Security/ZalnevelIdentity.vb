@@ -168,15 +168,15 @@ Namespace Security
 		''' </summary>
 		Private Sub GetObjectData(info As SerializationInfo, context As StreamingContext) Implements ISerializable.GetObjectData
 			info.AddValue("m_userToken", _token)
-			info.AddValue("m_name", CType(_name, String))
+			info.AddValue("m_name", _name)
 			info.AddValue("m_acctType", CType(_accountType, Integer))
-			info.AddValue("m_isAuthenticated", CType(_authenticated, Boolean))
-			info.AddValue("m_zalnevelUserId", CType(_zalnevelUserId, Integer))
-			info.AddValue("m_personId", CType(_personId, Integer))
-			info.AddValue("m_initials", CType(_initials, String))
-			info.AddValue("m_identifier", CType(_identifier, String))
-			info.AddValue("m_userGroupTId", CType(_userGroupTId, Integer))
-			info.AddValue("m_passwordLastChanged", CType(_passwordLastChanged, DateTime))
+			info.AddValue("m_isAuthenticated", _authenticated)
+			info.AddValue("m_zalnevelUserId", _zalnevelUserId)
+			info.AddValue("m_personId", _personId)
+			info.AddValue("m_initials", _initials)
+			info.AddValue("m_identifier", _identifier)
+			info.AddValue("m_userGroupTId", _userGroupTId)
+			info.AddValue("m_passwordLastChanged", _passwordLastChanged)
 		End Sub
 
 		Private Sub SetToken(ByVal token As IntPtr)

@@ -44,7 +44,7 @@ Namespace Security
 		End Function
 
 		Private Sub GetObjectData(info As SerializationInfo, context As StreamingContext) Implements ISerializable.GetObjectData
-			info.AddValue("m_identity", CType(_identityValue, ZalnevelIdentity))
+			info.AddValue("m_identity", _identityValue)
 		End Sub
 
 		''' <summary>

@@ -10,32 +10,32 @@ Friend NotInheritable Class UserGroupLimitsCollection
 #Region "LoadCollection"
 
     Public Shared Function Load(ByVal userGroupTID As Integer, ByVal connString As String) As UserGroupLimitsCollection
-        Dim mycollection As New UserGroupLimitsCollection()
+        Dim limits As New UserGroupLimitsCollection()
         Try
 
             Using dal As New Zalnevel.SqlDataAccessLayer
-                Dim lim As UserGroupLimits
+                Dim limit As UserGroupLimits
                 Dim row As DataRow
                 dal.CreateConnection(connString)
                 'Load data for this userGroup.
                 dal.Query = "G_UserGroupLimits_GetInfoListDetail_ByUserGroupTID"
                 dal.AddParameter("@UserGroupTID", userGroupTID)
-                Using temptable As DataTable = dal.ExecuteDataTable
+                Using limitsTable As DataTable = dal.ExecuteDataTable
                     ' A missing table or no rows gives an empty collection, never Nothing.
-                    If (Not temptable Is Nothing) Then
-                        For Each row In temptable.Rows
-                            lim = New UserGroupLimits
+                    If (Not limitsTable Is Nothing) Then
+                        For Each row In limitsTable.Rows
+                            limit = New UserGroupLimits
                             ' DirectCast needs each column to arrive as Integer. Another numeric
                             ' type or a DBNull throws InvalidCastException.
-                            lim.UserGroupLimitsId = DirectCast(row("UserGroupLimitsId"), Integer)
-                            lim.UserGroupTId = DirectCast(row("UserGroupTID"), Integer)
-                            lim.Module = DirectCast(row("Module"), Integer)
-                            lim.Section = DirectCast(row("Section"), Integer)
-                            lim.General = DirectCast(row("General"), Integer)
-                            lim.Specific = DirectCast(row("Specific"), Integer)
+                            limit.UserGroupLimitsId = DirectCast(row("UserGroupLimitsId"), Integer)
+                            limit.UserGroupTId = DirectCast(row("UserGroupTID"), Integer)
+                            limit.Module = DirectCast(row("Module"), Integer)
+                            limit.Section = DirectCast(row("Section"), Integer)
+                            limit.General = DirectCast(row("General"), Integer)
+                            limit.Specific = DirectCast(row("Specific"), Integer)
                             ' A DBNull description becomes an empty string rather than throwing.
-                            lim.LimitDescription = row("LimitDescription").ToString
-                            mycollection.Add(lim)
+                            limit.LimitDescription = row("LimitDescription").ToString
+                            limits.Add(limit)
                         Next row
                     End If
                 End Using
@@ -44,7 +44,7 @@ Friend NotInheritable Class UserGroupLimitsCollection
         Catch ex As Exception
             Throw ex
         End Try
-        Return (mycollection)
+        Return limits
     End Function
 
 #End Region
